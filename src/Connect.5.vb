@@ -449,7 +449,7 @@ Partial Public Class Connect
     Private Sub DoForm()
         ' Every call makes a new form1 but reuses the same pBar1, progressLabel and cancel
         ' controls, which move onto the new form.
-        form1 = New System.Windows.Forms.Form
+        form1 = New ProgressForm(Me)
         debug("sizing form")
         ' Value starts at 1 because progress later sets Minimum to 1, and Value must stay
         ' between Minimum and Maximum.

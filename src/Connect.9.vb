@@ -1,0 +1,233 @@
+Imports Extensibility
+Imports System.Windows.Forms
+Imports Outlook = Microsoft.Office.Interop.Outlook
+
+Partial Public Class Connect
+    Implements Extensibility.IDTExtensibility2
+
+    ''' <summary>
+    ''' Shows text to the user in a message box unless suppress is set. The text always goes to the
+    ''' debug log.
+    ''' </summary>
+    Private Sub MessageBox(ByVal text As String, Optional ByVal suppress As Boolean = False)
+        debug(text)
+        If Not suppress Then
+            System.Windows.Forms.MessageBox.Show(text, "Aldalix")
+        End If
+    End Sub
+
+    Public Sub OnBeginShutdown(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnBeginShutdown
+        debug("begin shutdown")
+        WriteMessageData()
+    End Sub
+
+    Public Sub OnAddInsUpdate(ByRef custom As System.Array) Implements Extensibility.IDTExtensibility2.OnAddInsUpdate
+        debug("add-ins updated")
+    End Sub
+
+    ''' <summary>
+    ''' The selection's count when it holds items, else the count of every folder that
+    ''' recursiveCount takes.
+    ''' </summary>
+    Public Function CountMessages(ByVal selection As Outlook.Selection) As Integer
+        If Not selection Is Nothing Then
+            If selection.Count > 0 Then
+                Return selection.Count
+            End If
+        End If
+        Return recursiveCount(OutlookNoEvents.Session.Folders)
+    End Function
+
+    ''' <summary>
+    ''' The hash the filter calls send: the password followed by the server's time for this user.
+    ''' When the time cannot be had it counts as 0, and the calls' own retry on status 5 or their
+    ''' own connection error takes over.
+    ''' </summary>
+    Public Function RegisterWithService() As String
+        Dim time As Long
+        Try
+            service.Timeout = 10000
+            time = service.getTime(username)
+        Catch e As Exception
+            debug("RegisterWithService: " & e.ToString)
+        End Try
+        Return getHash(password & time)
+    End Function
+
+    ''' <summary>
+    ''' Filters the selected messages, or with no selection every folder that include admits.
+    ''' </summary>
+    Public Sub CheckMessages(ByVal selection As Outlook.Selection)
+        Dim md5 As String = RegisterWithService()
+        If Not selection Is Nothing AndAlso selection.Count > 0 Then
+            FilterSelected(md5)
+        Else
+            recurseFolders(OutlookNoEvents.Session.Folders, md5, Nothing, "")
+        End If
+        form1.Hide()
+        WriteMessageData()
+        showMotd()
+    End Sub
+
+    ''' <summary>
+    ''' Filters one folder's mail when the folder has unread items (the rule recursiveCount counts
+    ''' by); spam and questionable mail go to topLevel's Aldalix folders.
+    ''' </summary>
+    Public Sub CheckFolder(ByRef folder As Outlook.MAPIFolder, ByVal md5 As String, ByRef topLevel As Outlook.MAPIFolder)
+        If folder.UnReadItemCount > 0 Then
+            Dim items As Outlook.Items = folder.Items
+            Dim list As New ArrayList
+            For i As Integer = 1 To items.Count
+                list.Add(items.Item(i))
+            Next
+            FilterItems(list, md5, topLevel, folder.Name)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Filters the queued new mail; each message goes to its own store's Aldalix folders.
+    ''' </summary>
+    Public Sub FilterArray(ByVal md5 As String, ByVal messages As ArrayList)
+        FilterItems(messages, md5, Nothing, "New Mail")
+    End Sub
+
+    ''' <summary>
+    ''' Sends every mail item of items through Process, or through ProcessMulti in batches of
+    ''' FILLSIZE when multiFilter is on, advancing the progress dialog per message. Moves start only
+    ''' after the scan. With topLevel Nothing each message's own store is used.
+    ''' </summary>
+    Private Sub FilterItems(ByVal items As ArrayList, ByVal md5 As String, ByVal topLevel As Outlook.MAPIFolder, ByVal place As String)
+        Dim QCollection As New Collection
+        Dim DCollection As New Collection
+        Dim SCollection As New Collection
+        Dim mails As New ArrayList
+        For Each o As Object In items
+            If isMessage(o) Then
+                mails.Add(o)
+            End If
+        Next
+        Dim start As Integer = 0
+        While start < mails.Count
+            Dim count As Integer = 1
+            If multiFilter Then
+                count = Math.Min(FILLSIZE, mails.Count - start)
+                Dim batch(count - 1) As Outlook.MailItem
+                mails.CopyTo(start, batch, 0, count)
+                ProcessMulti(batch, username, md5, QCollection, DCollection, SCollection)
+            Else
+                Process(mails(start), username, md5, QCollection, DCollection, SCollection)
+            End If
+            For i As Integer = 1 To count
+                pBar1.PerformStep()
+                currentMessage += 1
+            Next
+            progressLabel.Text = "Scanned " & currentMessage & " of " & total & " (" & place & ")"
+            start += count
+        End While
+
+        For Each e As Outlook.MailItem In DCollection
+            MoveSQ(e, e.Parent, shash.Item(StoreOf(e, topLevel).EntryID), "spam, " & place)
+        Next
+        For Each e As Outlook.MailItem In QCollection
+            MoveSQ(e, e.Parent, qhash.Item(StoreOf(e, topLevel).EntryID), "questionable, " & place)
+        Next
+    End Sub
+
+    Private Function StoreOf(ByVal mail As Outlook.MailItem, ByVal topLevel As Outlook.MAPIFolder) As Outlook.MAPIFolder
+        If topLevel Is Nothing Then
+            Return GetTopLevel(mail.Parent)
+        End If
+        Return topLevel
+    End Function
+
+    ''' <summary>
+    ''' Climbs Parent up to the store's top folder, the one whose parent is no folder.
+    ''' </summary>
+    Public Function GetTopLevel(ByVal folder As Outlook.MAPIFolder) As Outlook.MAPIFolder
+        While TypeOf folder.Parent Is Outlook.MAPIFolder
+            folder = folder.Parent
+        End While
+        Return folder
+    End Function
+
+    ''' <summary>
+    ''' The stored verdict for a message: this session's over the loaded ones; 0 when there is none.
+    ''' </summary>
+    Private Function GetFilteredStatus(ByVal messageId As String) As Integer
+        If gogodatCurrent.ContainsKey(messageId) Then
+            Return gogodatCurrent.Item(messageId)
+        ElseIf gogodat.ContainsKey(messageId) Then
+            Return gogodat.Item(messageId)
+        End If
+        Return 0
+    End Function
+
+    Private Sub AddCurrentData(ByVal messageId As String, ByVal status As Integer)
+        gogodatCurrent.Item(messageId) = status
+    End Sub
+
+    ''' <summary>
+    ''' Loads the stored verdicts from gogo.dat beside gogo.ini, one "id TAB status" a line.
+    ''' </summary>
+    Private Sub OpenMessageData()
+        Me.ChangeToAppData()
+        If IO.File.Exists("gogo.dat") Then
+            For Each line As String In IO.File.ReadAllLines("gogo.dat")
+                Dim parts() As String = line.Split(vbTab)
+                If parts.Length = 2 Then
+                    gogodat.Item(parts(0)) = CInt(parts(1))
+                End If
+            Next
+        End If
+        debug("loaded " & gogodat.Count & " stored verdicts")
+    End Sub
+
+    ''' <summary>
+    ''' Writes the loaded verdicts, updated by this session's, to gogo.dat.
+    ''' </summary>
+    Private Sub WriteMessageData()
+        For Each id As String In gogodatCurrent.Keys
+            gogodat.Item(id) = gogodatCurrent.Item(id)
+        Next
+        Me.ChangeToAppData()
+        Dim writer As IO.StreamWriter = IO.File.CreateText("gogo.dat")
+        For Each id As String In gogodat.Keys
+            writer.WriteLine(id & vbTab & gogodat.Item(id))
+        Next
+        writer.Close()
+    End Sub
+
+    ''' <summary>
+    ''' The progress dialog runs ShowDialog on its own thread, and hiding it from the filtering
+    ''' thread blocks under Mono. A Hide from another thread closes it on its own thread instead,
+    ''' and a Hide that comes before the dialog is up closes it as soon as it is shown.
+    ''' </summary>
+    Private Class ProgressForm
+        Inherits Form
+        Private ReadOnly addIn As Connect
+
+        Public Sub New(ByVal addIn As Connect)
+            Me.addIn = addIn
+        End Sub
+
+        Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
+            If Not value And InvokeRequired Then
+                BeginInvoke(New MethodInvoker(AddressOf Close))
+                Exit Sub
+            ElseIf Not value And Not IsHandleCreated Then
+                addIn.progressHidden = True
+            End If
+            MyBase.SetVisibleCore(value)
+        End Sub
+
+        Protected Overrides Sub OnShown(ByVal e As EventArgs)
+            MyBase.OnShown(e)
+            If addIn.progressHidden Then
+                addIn.progressHidden = False
+                Close()
+            End If
+        End Sub
+    End Class
+    Private progressHidden As Boolean = False
+
+End Class
