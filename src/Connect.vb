@@ -174,7 +174,7 @@ Private multiFilter As Boolean = False
     Private newmails As Integer = 0
 Private syncInProgress As Object = False
 Private syncCount As Integer = 0
-Public Sub NewMail(ByVal item As Object)
+Public Sub NewMail(ByVal item As Object) Handles utils.NewMail
 Try
     If useTimer Then
         debug("utils.newmail AND useTimer = true")
@@ -216,6 +216,7 @@ debug("tick handler")
             pBar1.Maximum = total
             pBar1.Step = 1
             currentMessage = 0
+            threadStop = False
             myThread = New Threading.Thread(AddressOf progress)
             myThread.Start()
             serviceid = RegisterWithService()
@@ -250,7 +251,7 @@ End If
         End If
 
     End Sub
-Private Sub NewMail()
+Private Sub NewMail() Handles MyOutlook.NewMail
 debug("newmail")
 
 newmails += 1
@@ -275,12 +276,12 @@ mailTimer.Stop()
 newmails = 0
 RunFilter()
 End Sub
-Private Sub SyncStart()
+Private Sub SyncStart() Handles MySync1.SyncStart, MySync2.SyncStart, MySync3.SyncStart, MySync4.SyncStart, MySync5.SyncStart, MySync6.SyncStart, MySync7.SyncStart, MySync8.SyncStart, MySync9.SyncStart, MySync10.SyncStart
 syncInProgress = True
 syncCount = CountMessages(Nothing)
 debug("syncstart, count = " & syncCount)
 End Sub
-Private Sub SyncEnd()
+Private Sub SyncEnd() Handles MySync1.SyncEnd, MySync2.SyncEnd, MySync3.SyncEnd, MySync4.SyncEnd, MySync5.SyncEnd, MySync6.SyncEnd, MySync7.SyncEnd, MySync8.SyncEnd, MySync9.SyncEnd, MySync10.SyncEnd
 Dim x As Integer = CountMessages(Nothing)
 debug("syncend, count = " & x)
 ' For example, 40 messages at SyncStart and 43 now give a diff of 3. Any nonzero diff, including a
@@ -302,10 +303,10 @@ newmails = 0
 mailTimer.Stop()
 RunFilter()
 End Sub
-Private Sub SyncError(ByVal Code As Integer, ByVal Description As String)
+Private Sub SyncError(ByVal Code As Integer, ByVal Description As String) Handles MySync1.OnError, MySync2.OnError, MySync3.OnError, MySync4.OnError, MySync5.OnError, MySync6.OnError, MySync7.OnError, MySync8.OnError, MySync9.OnError, MySync10.OnError
 debug("SyncError " & Description & ", errorcode: " & Code)
 End Sub
-Private Sub SyncProgress(ByVal State As Outlook.OlSyncState, ByVal Description As String, ByVal Value As Integer, ByVal Max As Integer)
+Private Sub SyncProgress(ByVal State As Outlook.OlSyncState, ByVal Description As String, ByVal Value As Integer, ByVal Max As Integer) Handles MySync1.Progress, MySync2.Progress, MySync3.Progress, MySync4.Progress, MySync5.Progress, MySync6.Progress, MySync7.Progress, MySync8.Progress, MySync9.Progress, MySync10.Progress
 
 end sub
 Private Sub RunFilter()

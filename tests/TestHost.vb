@@ -79,6 +79,16 @@ Public Class TestHost
         Return file
     End Function
 
+    ''' <summary>The add-in's gogo.ini in the application-data folder: url= this test's server, then lines.</summary>
+    Public Sub WriteIni(ByVal ParamArray lines() As String)
+        Directory.CreateDirectory(AppData)
+        File.WriteAllLines(Path.Combine(AppData, "gogo.ini"), {"url=http://127.0.0.1:" & Port & "/axis/services/FilterService"}.Concat(lines))
+    End Sub
+
+    Public Sub AddUserInfo(ByVal ParamArray lines() As String)
+        File.AppendAllLines(Path.Combine(AppData, "userinfo.txt"), lines)
+    End Sub
+
     Public Sub WriteUserInfo(ByVal ParamArray lines() As String)
         Directory.CreateDirectory(AppData)
         File.WriteAllLines(Path.Combine(AppData, "userinfo.txt"), lines)
