@@ -192,6 +192,9 @@ Partial Public Class Connect
                             ' in msgs, uidls and stats.
                             For Each status As Integer In statuses
                                 If status = WS_SERVER_SUCCESS Then
+                                    ' The user's verdict is stored, so a stored filter verdict
+                                    ' does not undo it.
+                                    AddCurrentData(uidls(idx), stats(idx))
                                     idx += 1
                                     Continue For
                                 End If

@@ -331,14 +331,14 @@ Partial Public Class Connect
     End Sub
 
     ' Good mail
-    Private Sub GoodButton_Click(ByVal Ctrl As Office.CommandBarButton, ByRef CancelDefault As Boolean)
+    Private Sub GoodButton_Click(ByVal Ctrl As Office.CommandBarButton, ByRef CancelDefault As Boolean) Handles GoodButton.Click
         ' Clears the stop flag before each new feedback run.
         threadStop = False
         FeedbackButton(WS_GOOD)
     End Sub
 
     ' Bulk
-    Private Sub SpamButton_Click(ByVal Ctrl As Office.CommandBarButton, ByRef CancelDefault As Boolean)
+    Private Sub SpamButton_Click(ByVal Ctrl As Office.CommandBarButton, ByRef CancelDefault As Boolean) Handles SpamButton.Click
         ' Clears the stop flag before each new feedback run.
         threadStop = False
         FeedbackButton(WS_SPAM)
@@ -468,7 +468,7 @@ Partial Public Class Connect
     ''' <summary>
     ''' "Why" works only on exactly one selected mail item that carries transport headers.
     ''' </summary>
-    Private Sub WhyButton_Click(ByVal Ctrl As Office.CommandBarButton, ByRef CancelDefault As Boolean)
+    Private Sub WhyButton_Click(ByVal Ctrl As Office.CommandBarButton, ByRef CancelDefault As Boolean) Handles WhyButton.Click
         debug("whybutton click")
         Try
             ' Clears the stop flag before each new "Why" request.
@@ -530,10 +530,11 @@ Partial Public Class Connect
                     End If
                 End If
             End If
-            ' Detaches the wrapped mail item, then releases the Redemption COM object. Early exits
-            ' happen before red1 is created, so there is nothing to release on those paths.
+            ' Detaches the wrapped mail item, then releases the Redemption COM object, when it is
+            ' one. Early exits happen before red1 is created, so there is nothing to release on
+            ' those paths.
             red1.Item = Nothing
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(red1)
+            If System.Runtime.InteropServices.Marshal.IsComObject(red1) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(red1)
             red1 = Nothing
         Catch ex As Exception
             MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
