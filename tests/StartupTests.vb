@@ -18,4 +18,17 @@ Public Class StartupTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ShutdownWritesTheVerdictsGivenSinceTheLastRun()
+        Using host As New TestHost()
+            host.Mail("Personal Folders/Inbox", "a.eml", "bob@ads.example", "News", "hello")
+            host.Start()
+            host.SelectItems("Personal Folders/Inbox/a.eml")
+            host.Click("Delete as Spam")
+            Assert.False(File.Exists(Path.Combine(host.AppData, "gogo.dat")))
+            host.Shutdown()
+            Assert.Contains("a.eml@test.example" & vbTab & "1", File.ReadAllLines(Path.Combine(host.AppData, "gogo.dat")))
+        End Using
+    End Sub
+
 End Class
