@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Windows.Forms
 Imports Xunit
 
 Public Class FilterTests
@@ -21,7 +20,7 @@ Public Class FilterTests
             Assert.Equal({"d.eml"}, host.Files("Personal Folders/Inbox/Skipped"))
             Assert.Equal({"e.eml"}, host.Files("Personal Folders/Junk E-Mail"))
             Assert.Equal({"f.eml"}, host.Files("Work Mail/Inbox/Aldalix Questionable"))
-            Assert.Empty(Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible))
+            Assert.False(host.WindowsLeft())
         End Using
     End Sub
 
@@ -77,7 +76,7 @@ Public Class FilterTests
         Using host As New TestHost()
             host.Start()
             host.App.Deliver(host.Mail("incoming", "a.eml", "x@spam.example", "Cheap pills", "buy"))
-            host.Pump(8)
+            host.Pump(20, Function() host.Files("Personal Folders/Inbox/Aldalix Questionable").Any())
             Assert.Equal({"a.eml"}, host.Files("Personal Folders/Inbox/Aldalix Questionable"))
         End Using
     End Sub
@@ -103,7 +102,7 @@ Public Class FilterTests
             host.Start(refuseEvents:=True)
             host.Click("Filter Mail")
             host.App.Deliver(host.Mail("incoming", "a.eml", "x@spam.example", "Cheap pills", "buy"))
-            host.Pump(6.5)
+            host.Pump(20, Function() host.Files("Personal Folders/Inbox/Aldalix Questionable").Any())
             Assert.Equal({"a.eml"}, host.Files("Personal Folders/Inbox/Aldalix Questionable"))
         End Using
     End Sub
@@ -131,7 +130,7 @@ Public Class FilterTests
             host.Click("Filter Mail")
             Assert.Contains("Your connection to the Aldalix Server has timed out.", host.BoxTexts())
             Assert.Equal({"a.eml", "b.eml"}, host.Files("Personal Folders/Inbox"))
-            Assert.Empty(Application.OpenForms.Cast(Of Form).Where(Function(f) f.Visible))
+            Assert.False(host.WindowsLeft())
         End Using
     End Sub
 

@@ -136,14 +136,20 @@ Public Class TestHost
         App.ActiveExplorer.Selection = New Outlook.Selection(items.ToArray())
     End Sub
 
-    ''' <summary>Runs the message loop (the add-in's timers) for this long.</summary>
-    Public Sub Pump(ByVal seconds As Double)
+    ''' <summary>Runs the message loop (the add-in's timers) for this long, or until done says so.</summary>
+    Public Sub Pump(ByVal seconds As Double, Optional ByVal done As Func(Of Boolean) = Nothing)
         Dim until As Date = Date.Now.AddSeconds(seconds)
-        While Date.Now < until
+        While Date.Now < until AndAlso (done Is Nothing OrElse Not done())
             Application.DoEvents()
             Threading.Thread.Sleep(20)
         End While
     End Sub
+
+    ''' <summary>Whether a window (the progress dialog, a message box) is still up, after waiting a while for it to close.</summary>
+    Public Function WindowsLeft() As Boolean
+        Pump(10, Function() Not Application.OpenForms.Cast(Of Form).Any(Function(f) f.Visible))
+        Return Application.OpenForms.Cast(Of Form).Any(Function(f) f.Visible)
+    End Function
 
     Public Function Files(ByVal folder As String) As String()
         Dim dir As String = Path.Combine(Mailbox, folder)

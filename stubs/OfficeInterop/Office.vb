@@ -1,6 +1,6 @@
 ' Stand-in for Office's command bars (Microsoft.Office.Core): an explorer's bars and their buttons.
 ' A host clicks a button with Execute, which raises its Click event.
-Imports System.Collections.Generic
+Imports Microsoft.Office.Interop.Outlook
 
 Namespace Microsoft.Office.Core
 
@@ -12,26 +12,21 @@ Namespace Microsoft.Office.Core
     End Enum
 
     Public Class CommandBars
-        Private ReadOnly bars As New List(Of CommandBar)
+        Inherits OneBasedList(Of CommandBar)
 
         Public Sub New(ByVal ParamArray names() As String)
             For Each name As String In names
-                bars.Add(New CommandBar(name))
+                list.Add(New CommandBar(name))
             Next
         End Sub
 
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return bars.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Object) As CommandBar
+        ''' <summary>By 1-based position or by name.</summary>
+        Default Public Overrides ReadOnly Property Item(ByVal index As Object) As CommandBar
             Get
                 If TypeOf index Is String Then
-                    Return bars.Find(Function(b) b.Name = CStr(index))
+                    Return list.Find(Function(b) b.Name = CStr(index))
                 End If
-                Return bars(CInt(index) - 1)
+                Return MyBase.Item(index)
             End Get
         End Property
     End Class
@@ -46,19 +41,7 @@ Namespace Microsoft.Office.Core
     End Class
 
     Public Class CommandBarControls
-        Friend ReadOnly list As New List(Of CommandBarControl)
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Object) As CommandBarControl
-            Get
-                Return list(CInt(index) - 1)
-            End Get
-        End Property
+        Inherits OneBasedList(Of CommandBarControl)
 
         ''' <summary>Adds a button (type 1) at the end, or before the 1-based position Before.</summary>
         Public Function Add(Optional ByVal Type As Object = 1, Optional ByVal Id As Object = Nothing, Optional ByVal Parameter As Object = Nothing, Optional ByVal Before As Object = Nothing, Optional ByVal Temporary As Object = Nothing) As CommandBarControl

@@ -10,6 +10,23 @@ Imports System.Runtime.InteropServices
 
 Namespace Microsoft.Office.Interop.Outlook
 
+    ''' <summary>A collection read by 1-based position, as Office's collections are.</summary>
+    Public Class OneBasedList(Of T)
+        Friend ReadOnly list As New List(Of T)
+
+        Public ReadOnly Property Count() As Integer
+            Get
+                Return list.Count
+            End Get
+        End Property
+
+        Default Public Overridable ReadOnly Property Item(ByVal index As Object) As T
+            Get
+                Return list(CInt(index) - 1)
+            End Get
+        End Property
+    End Class
+
     Public Enum OlDefaultFolders
         olFolderInbox = 6
     End Enum
@@ -207,7 +224,7 @@ Namespace Microsoft.Office.Interop.Outlook
 
     ''' <summary>A folder's items as they were when it was read: .eml files are mail, .txt files notes.</summary>
     Public Class Items
-        Friend ReadOnly list As New List(Of Object)
+        Inherits OneBasedList(Of Object)
 
         Friend Sub New(ByVal folder As MAPIFolder)
             Dim files() As String = Directory.GetFiles(folder.EntryID)
@@ -220,18 +237,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 End If
             Next
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Object) As Object
-            Get
-                Return list(CInt(index) - 1)
-            End Get
-        End Property
     End Class
 
     Public Class MailItem
@@ -322,23 +327,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Selection
-        Private ReadOnly list As New List(Of Object)
+        Inherits OneBasedList(Of Object)
 
         Public Sub New(ByVal ParamArray items() As Object)
             list.AddRange(items)
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Object) As Object
-            Get
-                Return list(CInt(index) - 1)
-            End Get
-        End Property
     End Class
 
     Public Class Explorer
@@ -347,23 +340,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class SyncObjects
-        Private ReadOnly list As New List(Of SyncObject)
+        Inherits OneBasedList(Of SyncObject)
 
         Friend Sub New(ByVal ParamArray items() As SyncObject)
             list.AddRange(items)
         End Sub
-
-        Public ReadOnly Property Count() As Integer
-            Get
-                Return list.Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(ByVal index As Object) As SyncObject
-            Get
-                Return list(CInt(index) - 1)
-            End Get
-        End Property
     End Class
 
     Public Delegate Sub SyncObjectEvents_SyncStartEventHandler()
