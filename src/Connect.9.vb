@@ -198,6 +198,11 @@ Partial Public Class Connect
     End Sub
 
     ''' <summary>
+    ''' Set when the progress dialog was hidden before it was up; the next dialog then closes at once.
+    ''' </summary>
+    Private progressHidden As Boolean = False
+
+    ''' <summary>
     ''' The progress dialog runs ShowDialog on its own thread, and hiding it from the filtering
     ''' thread blocks under Mono. A Hide from another thread closes it on its own thread instead,
     ''' and a Hide that comes before the dialog is up closes it as soon as it is shown.
@@ -228,6 +233,5 @@ Partial Public Class Connect
             End If
         End Sub
     End Class
-    Private progressHidden As Boolean = False
 
 End Class
