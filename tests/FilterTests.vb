@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports System.IO
 Imports Xunit
 
@@ -121,6 +122,31 @@ Public Class FilterTests
     End Sub
 
     <Fact>
+    Public Sub CancelInTheProgressDialogStopsTheRun()
+        Using host As New TestHost()
+            For i As Integer = 1 To 200
+                host.Mail("Personal Folders/Inbox", "m" & i & ".eml", "x@spam.example", "Cheap pills", "buy")
+            Next
+            host.Start()
+            Dim canceller As New Threading.Thread(
+                Sub()
+                    Dim dialog As Form = Nothing
+                    While dialog Is Nothing
+                        Threading.Thread.Sleep(50)
+                        dialog = Application.OpenForms.Cast(Of Form).FirstOrDefault(Function(f) f.Visible AndAlso f.CancelButton IsNot Nothing)
+                    End While
+                    dialog.BeginInvoke(New MethodInvoker(AddressOf CType(dialog.CancelButton, Button).PerformClick))
+                End Sub) With {.IsBackground = True}
+            canceller.Start()
+            host.Click("Filter Mail")
+            Assert.InRange(host.Files("Personal Folders/Inbox/Aldalix Questionable").Length, 0, 199)
+            Assert.False(host.WindowsLeft())
+            host.Click("Filter Mail")
+            Assert.Equal(200, host.Files("Personal Folders/Inbox/Aldalix Questionable").Length)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AStoppedServerEndsTheRunWithTheCodesMessage()
         Using host As New TestHost()
             host.Mail("Personal Folders/Inbox", "a.eml", "x@spam.example", "Cheap pills", "buy")
@@ -128,7 +154,7 @@ Public Class FilterTests
             host.Start()
             host.Server.Stop()
             host.Click("Filter Mail")
-            Assert.Contains("Your connection to the Aldalix Server has timed out.", host.BoxTexts())
+            Assert.Single(host.Boxes.Where(Function(b) b.StartsWith("Your connection to the Aldalix Server has timed out.")))
             Assert.Equal({"a.eml", "b.eml"}, host.Files("Personal Folders/Inbox"))
             Assert.False(host.WindowsLeft())
         End Using
