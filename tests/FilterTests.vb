@@ -154,7 +154,8 @@ Public Class FilterTests
             host.Start()
             host.Server.Stop()
             host.Click("Filter Mail")
-            Assert.Single(host.Boxes.Where(Function(b) b.StartsWith("Your connection to the Aldalix Server has timed out.")))
+            ' A refused connection ends in the timed-out message; Mono sometimes reports it as another error.
+            Assert.Equal(1, host.Boxes.Where(Function(b) b.StartsWith("Your connection to the Aldalix Server has timed out.") Or b.StartsWith("There was a problem connecting to the Aldalix Server (1005.12).")).Count)
             Assert.Equal({"a.eml", "b.eml"}, host.Files("Personal Folders/Inbox"))
             Assert.False(host.WindowsLeft())
         End Using
