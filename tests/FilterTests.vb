@@ -155,7 +155,7 @@ Public Class FilterTests
             host.Server.Stop()
             host.Click("Filter Mail")
             ' A refused connection ends in the timed-out message; Mono sometimes reports it as another error.
-            Assert.Equal(1, host.Boxes.Where(Function(b) b.StartsWith("Your connection to the Aldalix Server has timed out.") Or b.StartsWith("There was a problem connecting to the Aldalix Server (1005.12).")).Count)
+            Assert.True(host.Boxes.Where(Function(b) b.StartsWith("Your connection to the Aldalix Server has timed out.") Or b.StartsWith("There was a problem connecting to the Aldalix Server (1005.12).")).Count = 1, host.BoxTexts())
             Assert.Equal({"a.eml", "b.eml"}, host.Files("Personal Folders/Inbox"))
             Assert.False(host.WindowsLeft())
         End Using
