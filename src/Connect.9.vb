@@ -210,27 +210,45 @@ Partial Public Class Connect
     Private Class ProgressForm
         Inherits Form
         Private ReadOnly addIn As Connect
+        Private ReadOnly dialogThread As Threading.Thread = Threading.Thread.CurrentThread
+        ''' <summary>0 until it is shown, 1 while it is up, 2 once it is closed.</summary>
+        Private state As Integer = 0
 
         Public Sub New(ByVal addIn As Connect)
             Me.addIn = addIn
         End Sub
 
         Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
-            If Not value And InvokeRequired Then
-                BeginInvoke(New MethodInvoker(AddressOf Close))
+            If Not value And Not Threading.Thread.CurrentThread Is dialogThread Then
+                SyncLock addIn
+                    If state = 1 Then
+                        BeginInvoke(New MethodInvoker(AddressOf Close))
+                    ElseIf state = 0 Then
+                        addIn.progressHidden = True
+                    End If
+                End SyncLock
                 Exit Sub
-            ElseIf Not value And Not IsHandleCreated Then
-                addIn.progressHidden = True
             End If
             MyBase.SetVisibleCore(value)
         End Sub
 
+        ' Shown is raised before ShowDialog's message loop runs, so the close is posted to it.
         Protected Overrides Sub OnShown(ByVal e As EventArgs)
             MyBase.OnShown(e)
-            If addIn.progressHidden Then
-                addIn.progressHidden = False
-                Close()
-            End If
+            SyncLock addIn
+                state = 1
+                If addIn.progressHidden Then
+                    addIn.progressHidden = False
+                    BeginInvoke(New MethodInvoker(AddressOf Close))
+                End If
+            End SyncLock
+        End Sub
+
+        Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
+            SyncLock addIn
+                state = 2
+            End SyncLock
+            MyBase.OnFormClosed(e)
         End Sub
     End Class
 
