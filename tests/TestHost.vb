@@ -71,11 +71,11 @@ Public Class TestHost
         End While
     End Sub
 
-    ''' <summary>Writes a message into store/folder under name; headers Nothing gives a message without any.</summary>
-    Public Function Mail(ByVal folder As String, ByVal name As String, ByVal from As String, ByVal subject As String, ByVal body As String, Optional ByVal extraHeaders As String = "") As String
+    ''' <summary>Writes a message into store/folder under name, its Message-ID made from name.</summary>
+    Public Function Mail(ByVal folder As String, ByVal name As String, ByVal from As String, ByVal subject As String, ByVal body As String) As String
         Dim file As String = Path.Combine(Mailbox, folder, name)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
-        IO.File.WriteAllText(file, "From: " & from & vbCrLf & "Subject: " & subject & vbCrLf & "Message-ID: <" & name & "@test.example>" & vbCrLf & extraHeaders & vbCrLf & body & vbCrLf)
+        IO.File.WriteAllText(file, "From: " & from & vbCrLf & "Subject: " & subject & vbCrLf & "Message-ID: <" & name & "@test.example>" & vbCrLf & vbCrLf & body & vbCrLf)
         Return file
     End Function
 
