@@ -103,12 +103,12 @@ Partial Public Class Connect
                 End While
                 ' The result is stored even when it is an error code.
                 AddCurrentData(msgID, result)
-                ' Codes below WS_UNLISTED are verdicts and go back as they are; an unlisted
-                ' message is reported as WS_UNKNOWN_MESSAGE.
+                ' Codes below WS_UNLISTED are verdicts and go back as they are; so does an
+                ' unlisted message, which ProcessMail queues as questionable.
                 If result < WS_UNLISTED Then
                     Return result
                 ElseIf result = WS_UNLISTED Then
-                    Return WS_UNKNOWN_MESSAGE
+                    Return WS_UNLISTED
                 End If
 
                 ' Each error below hides form1, tells the user and sets threadStop, which ends all
@@ -240,6 +240,7 @@ Partial Public Class Connect
             Return resStats
         Catch ex As Exception
             MessageBox(ex.ToString)
+            Return New Integer() {WS_SERVER_ERROR}
         End Try
     End Function
 
@@ -257,6 +258,8 @@ Partial Public Class Connect
         While i < Reds.Length
             Dim Red = Reds(i)
             Dim a As String = Red.Fields(wshell)
+            ' An "EX" user's internal mail has no headers; PreCheck still sends it, with none.
+            If a Is Nothing Then a = ""
             Dim msgID As String = GetMessageID(a)
             Dim body As String = ""
             Dim html1 As String = ""

@@ -359,17 +359,17 @@ Partial Public Class Connect
                 Return Nothing
             End If
             ' Splitting only on CR leaves LF at the start of each line. The Trim below removes
-            ' it.
-            Dim lines() As String = str.Split(vbCr)
+            ' it. A header folded onto lines that start with a space or tab is joined first.
+            Dim lines() As String = str.Replace(vbCrLf & " ", " ").Replace(vbCrLf & vbTab, " ").Split(vbCr)
             Dim line As String
             For Each line In lines
                 ' Lowercasing the whole line makes the header match case-insensitive, and it
                 ' also lowercases the ID itself.
                 line = line.ToLower.Trim
                 If line.StartsWith("message-id:") Then
-                    Dim indexSmall As Integer = line.IndexOf("<")
-                    line = line.Substring(indexSmall + 1)
-                    messageID = line.Substring(0, line.Length - 1)
+                    ' The value after the header name, without its angle brackets if it has them.
+                    line = line.Substring(11).Trim.TrimStart("<"c)
+                    messageID = line.TrimEnd(">"c)
 
                     Dim ch As Char
                     Dim messageID2 As String = ""

@@ -11,7 +11,7 @@ Public Class FeedbackTests
             host.Click("Filter Mail")
             ' d.eml was never filtered: the server answers 13 and the add-in checks it, then resends.
             host.Mail("Personal Folders/Deleted Items", "d.eml", "eve@ads.example", "Offer", "hello")
-            host.SelectItems("Personal Folders/Inbox/a.eml", "Personal Folders/Deleted Items/d.eml")
+            host.SelectItems("Personal Folders/Inbox/Aldalix Questionable/a.eml", "Personal Folders/Deleted Items/d.eml")
             host.Click("Delete as Spam")
             Assert.Equal({"a.eml", "d.eml"}, host.Files("Personal Folders/Deleted Items"))
 
@@ -31,7 +31,7 @@ Public Class FeedbackTests
             Dim names As New List(Of String)
             For i As Integer = 1 To 25
                 host.Mail("Personal Folders/Inbox", "m" & i & ".eml", "s" & i & "@ads.example", "News", "hello")
-                names.Add("Personal Folders/Inbox/m" & i & ".eml")
+                names.Add("Personal Folders/Inbox/Aldalix Questionable/m" & i & ".eml")
             Next
             host.Start()
             host.Click("Filter Mail")

@@ -16,8 +16,8 @@ Public Class FilterTests
             host.Mail("Work Mail/Inbox", "f.eml", "x@spam.example", "You are a winner", "claim")
             host.Start()
             host.Click("Filter Mail")
-            Assert.Equal({"a.eml", "c.eml"}, host.Files("Personal Folders/Inbox/Aldalix Questionable"))
-            Assert.Equal({"b.eml"}, host.Files("Personal Folders/Inbox"))
+            ' b.eml holds nothing the server knows: unlisted mail is questionable too.
+            Assert.Equal({"a.eml", "b.eml", "c.eml"}, host.Files("Personal Folders/Inbox/Aldalix Questionable"))
             Assert.Equal({"d.eml"}, host.Files("Personal Folders/Inbox/Skipped"))
             Assert.Equal({"e.eml"}, host.Files("Personal Folders/Junk E-Mail"))
             Assert.Equal({"f.eml"}, host.Files("Work Mail/Inbox/Aldalix Questionable"))
@@ -55,17 +55,35 @@ Public Class FilterTests
     End Sub
 
     <Fact>
+    Public Sub AnExchangeUsersBatchWithInternalMailIsSorted()
+        Using host As New TestHost()
+            host.Start(type:="EX")
+            host.Shutdown()
+            host.AddUserInfo("multifilter")
+            File.WriteAllText(Path.Combine(host.Mailbox, "Personal Folders", "Inbox", "a.eml"), vbCrLf & "The meeting moved to 3pm." & vbCrLf)
+            host.Mail("Personal Folders/Inbox", "b.eml", "x@spam.example", "Cheap pills", "buy")
+            host.Start(type:="EX")
+            host.Click("Filter Mail")
+            Assert.Contains("b.eml", host.Files("Personal Folders/Inbox/Aldalix Questionable"))
+            Assert.DoesNotContain("Exception", host.BoxTexts())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub StoredVerdictsAreReusedAndSurviveARestart()
         Using host As New TestHost()
             host.Mail("Personal Folders/Inbox", "known.eml", "ann@friends.example", "Lunch", "Friday?")
             host.Mail("Personal Folders/Inbox", "new.eml", "x@spam.example", "Cheap pills", "buy")
             host.Start()
             host.Shutdown()
-            File.WriteAllText(Path.Combine(host.AppData, "gogo.dat"), "known.eml@test.example" & vbTab & "1" & vbLf)
+            File.WriteAllText(Path.Combine(host.AppData, "gogo.dat"), "known.eml@test.example" & vbTab & "1" & vbLf & "folded@test.example" & vbTab & "1" & vbLf & "bare@test.example" & vbTab & "1" & vbLf)
+            ' A Message-ID folded onto the next line, and one without angle brackets.
+            File.WriteAllText(Path.Combine(host.Mailbox, "Personal Folders", "Inbox", "folded.eml"), "From: bob@friends.example" & vbCrLf & "Message-ID:" & vbCrLf & " <folded@test.example>" & vbCrLf & vbCrLf & "hi" & vbCrLf)
+            File.WriteAllText(Path.Combine(host.Mailbox, "Personal Folders", "Inbox", "bare.eml"), "From: cid@friends.example" & vbCrLf & "Message-ID: bare@test.example" & vbCrLf & vbCrLf & "hi" & vbCrLf)
             host.Start()
             host.Click("Filter Mail")
             host.Shutdown()
-            Assert.Equal({"known.eml"}, host.Files("Personal Folders/Inbox/Aldalix Spam"))
+            Assert.Equal({"bare.eml", "folded.eml", "known.eml"}, host.Files("Personal Folders/Inbox/Aldalix Spam"))
             Dim stored() As String = File.ReadAllLines(Path.Combine(host.AppData, "gogo.dat"))
             Assert.Contains("known.eml@test.example" & vbTab & "1", stored)
             Assert.Contains("new.eml@test.example" & vbTab & "3", stored)

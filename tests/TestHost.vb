@@ -94,8 +94,8 @@ Public Class TestHost
         File.WriteAllLines(Path.Combine(AppData, "userinfo.txt"), lines)
     End Sub
 
-    Public Sub Start(Optional ByVal address As String = "user@example.com", Optional ByVal refuseEvents As Boolean = False)
-        App = New Outlook.Application(Mailbox, address)
+    Public Sub Start(Optional ByVal address As String = "user@example.com", Optional ByVal refuseEvents As Boolean = False, Optional ByVal type As String = "SMTP")
+        App = New Outlook.Application(Mailbox, address, type)
         App.RefuseEvents = refuseEvents
         AddIn = CreateObject("MyAddin1.Connect")
         AddIn.OnConnection(App, Extensibility.ext_ConnectMode.ext_cm_Startup, AddIn, custom)
