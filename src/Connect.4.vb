@@ -549,6 +549,8 @@ Partial Public Class Connect
                        End While
                    End If
 
+                   ' Only a registration the server acknowledged is written.
+                   writeUserInfo = (statuscode = 8)
                    If writeUserInfo Then
                        'created successfully
                        MessageBox("Successfully created account with username: " + username + ", and password: " + password)

@@ -22,6 +22,17 @@ Public Class AccountTests
     End Sub
 
     <Fact>
+    Public Sub AFailedRegistrationWritesNoAccount()
+        Using host As New TestHost()
+            host.Server.Stop()
+            host.Start()
+            Assert.False(File.Exists(Path.Combine(host.AppData, "userinfo.txt")))
+            Assert.Contains("could not contact the Aldalix Server", host.BoxTexts())
+            Assert.DoesNotContain("Successfully created account", host.BoxTexts())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ATakenNameIsRetriedWithANumber()
         Using host As New TestHost()
             host.Start()
