@@ -142,9 +142,9 @@ Partial Public Class Connect
                 pass = getHash(pass)
                 'message will be the md5
                 If Not username = vbNullString Then
-                    ' The elements start at zero, so an exception on the first try leaves
-                    ' statuses(0) = 0 and the loop simply retries. On later tries an exception
-                    ' leaves the previous reply in place.
+                    ' The elements start at zero, and an exception clears them again, so it
+                    ' leaves statuses(0) = 0 and the loop simply retries; a previous reply, which
+                    ' may belong to longer arrays, is never read again.
                     Dim statuses(uidls.Length) As Integer
                     Dim j As Integer
                     ' There are at most three tries. j is set to 10 or 100 to end the loop
@@ -153,7 +153,7 @@ Partial Public Class Connect
                         Try
                             statuses = service.giveMultipleFeedbackUidl(username, pass, uidls, stats)
                         Catch e As Exception
-
+                            ReDim statuses(uidls.Length)
                         End Try
                         ' Element 0 is read as the status of the whole request. Only when it
                         ' is none of the request-level codes below are the elements read one

@@ -22,6 +22,8 @@ Partial Public Class Connect
             ' use FILLSIZE messages unless fewer than this many are selected.
 
             Dim errored As Boolean = False
+            ' Positions of the internal mail that the first pass already moved or deleted.
+            Dim handled As New ArrayList
 
             Dim selItems As Outlook.Selection = Nothing
             Try
@@ -56,6 +58,7 @@ Partial Public Class Connect
                         End If
                     Catch ex As Exception
                         MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
+                        tmp = Nothing
                     End Try
 
                     If tmp Is Nothing Then
@@ -88,6 +91,7 @@ Partial Public Class Connect
                                         tmp.Delete()
                                     End If
                                 End If
+                                handled.Add(i)
                                 debug("This message was not filtered because it is internal mail.")
                             Else
                                 MessageBox("debug: not filtering a message because no headers are available")
@@ -103,54 +107,54 @@ Partial Public Class Connect
                             ' handler fixes it for the whole selection.
                             statuses(filled) = STATUS
                             filled += 1
-                            ' A batch is sent when it reaches FILLSIZE entries or when the last
-                            ' selected item is reached. For example, with FILLSIZE = 10 and 23
-                            ' selected messages that all have headers, batches of 10, 10 and 3 are
-                            ' sent.
-                            If filled = FILLSIZE Or i = selItemCount Then
-                                ' A short final batch is copied into arrays of exactly filled
-                                ' elements. This way GiveMultipleFeedback never receives trailing
-                                ' Nothing slots, and red.Length equals the number of messages in
-                                ' the batch.
-                                If filled < FILLSIZE Then
-                                    Dim newRed(filled - 1) As SafeMailItem
-                                    Dim newUidl(filled - 1) As String
-                                    Dim newStatuses(filled - 1) As Integer
-                                    Dim extra As Integer = 0
-                                    For extra = 0 To filled - 1
-                                        debug("copying over item " & extra)
-                                        newRed(extra) = red(extra)
-                                        newUidl(extra) = uidl(extra)
-                                        newStatuses(extra) = statuses(extra)
-                                    Next
-                                    red = newRed
-                                    uidl = newUidl
-                                    statuses = newStatuses
-                                    newRed = Nothing
-                                    newUidl = Nothing
-                                    newStatuses = Nothing
-                                Else
-                                    debug("fillcount = " & filled & " fillSize = " & FILLSIZE)
-                                End If
-                                debug("giving feedback on array, length" & red.Length)
-                                GiveMultipleFeedback(red, uidl, statuses, err, errored)
-                                ' New arrays are allocated after each send, so the arrays already
-                                ' handed to GiveMultipleFeedback are never written to again.
-                                red = New SafeMailItem(FILLSIZE - 1) {}
-                                uidl = New String(FILLSIZE - 1) {}
-                                statuses = New Integer(FILLSIZE - 1) {}
-                                filled = 0
-                            End If
                         End If
+                    End If
+                    ' A batch is sent when it reaches FILLSIZE entries or when the last
+                    ' selected item, mail or not, is reached. For example, with FILLSIZE = 10 and 23
+                    ' selected messages that all have headers, batches of 10, 10 and 3 are
+                    ' sent.
+                    If filled > 0 And (filled = FILLSIZE Or i = selItemCount) Then
+                        ' A short final batch is copied into arrays of exactly filled
+                        ' elements. This way GiveMultipleFeedback never receives trailing
+                        ' Nothing slots, and red.Length equals the number of messages in
+                        ' the batch.
+                        If filled < FILLSIZE Then
+                            Dim newRed(filled - 1) As SafeMailItem
+                            Dim newUidl(filled - 1) As String
+                            Dim newStatuses(filled - 1) As Integer
+                            Dim extra As Integer = 0
+                            For extra = 0 To filled - 1
+                                debug("copying over item " & extra)
+                                newRed(extra) = red(extra)
+                                newUidl(extra) = uidl(extra)
+                                newStatuses(extra) = statuses(extra)
+                            Next
+                            red = newRed
+                            uidl = newUidl
+                            statuses = newStatuses
+                            newRed = Nothing
+                            newUidl = Nothing
+                            newStatuses = Nothing
+                        Else
+                            debug("fillcount = " & filled & " fillSize = " & FILLSIZE)
+                        End If
+                        debug("giving feedback on array, length" & red.Length)
+                        GiveMultipleFeedback(red, uidl, statuses, err, errored)
+                        ' New arrays are allocated after each send, so the arrays already
+                        ' handed to GiveMultipleFeedback are never written to again.
+                        red = New SafeMailItem(FILLSIZE - 1) {}
+                        uidl = New String(FILLSIZE - 1) {}
+                        statuses = New Integer(FILLSIZE - 1) {}
+                        filled = 0
                     End If
                 Next
 
-                ' This pass checks only isMessage. It does not check whether the message had
-                ' headers or was sent in a batch, so the same move or delete applies to every mail
-                ' item in the selection.
+                ' This pass checks isMessage and skips the internal mail handled above. It does not
+                ' check whether the message had headers or was sent in a batch, so the same move or
+                ' delete applies to every other mail item in the selection.
                 For i = 1 To selItemCount
                     Dim l2 As Object = selItems.Item(i)
-                    If isMessage(l2) Then
+                    If isMessage(l2) And Not handled.Contains(i) Then
                         Dim tmp_msg2 As Outlook.MailItem = l2
                         Dim folder As Outlook.MAPIFolder = tmp_msg2.Parent
                         If STATUS = WS_GOOD Then
@@ -216,6 +220,7 @@ Partial Public Class Connect
                         End If
                     Catch ex As Exception
                         MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
+                        tmp = Nothing
                     End Try
 
                     If tmp Is Nothing Then
@@ -247,75 +252,75 @@ Partial Public Class Connect
                             uidl(filled) = umsgid
                             statuses(filled) = STATUS
                             filled += 1
-                            If filled = FILLSIZE Or i = selItemCount Then
-                                If filled < FILLSIZE Then
-                                    Dim newRed(filled - 1) As SafeMailItem
-                                    Dim newUidl(filled - 1) As String
-                                    Dim newStatuses(filled - 1) As Integer
-                                    Dim extra As Integer = 0
-                                    For extra = 0 To filled - 1
-                                        newRed(extra) = red(extra)
-                                        newUidl(extra) = uidl(extra)
-                                        newStatuses(extra) = statuses(extra)
-                                    Next
-                                    red = newRed
-                                    uidl = newUidl
-                                    statuses = newStatuses
-                                    newRed = Nothing
-                                    newUidl = Nothing
-                                    newStatuses = Nothing
+                        End If
+                    End If
+                    If filled > 0 And (filled = FILLSIZE Or i = selItemCount) Then
+                        If filled < FILLSIZE Then
+                            Dim newRed(filled - 1) As SafeMailItem
+                            Dim newUidl(filled - 1) As String
+                            Dim newStatuses(filled - 1) As Integer
+                            Dim extra As Integer = 0
+                            For extra = 0 To filled - 1
+                                newRed(extra) = red(extra)
+                                newUidl(extra) = uidl(extra)
+                                newStatuses(extra) = statuses(extra)
+                            Next
+                            red = newRed
+                            uidl = newUidl
+                            statuses = newStatuses
+                            newRed = Nothing
+                            newUidl = Nothing
+                            newStatuses = Nothing
+                        Else
+                        End If
+                        GiveMultipleFeedback(red, uidl, statuses, err, errored)
+                        Dim j As Integer = 0
+                        ' Walks the batch from its last entry to its first. Each
+                        ' SafeMailItem is released and cleared after its message has been
+                        ' handled.
+                        For j = 0 To red.Length - 1
+                            Dim to_free As Object = red.Length - 1 - j
+                            Dim curRED As Object = red(to_free)
+                            If Not curRED Is Nothing Then
+                                ' When err is above zero after the feedback call, no
+                                ' message in the batch is moved or deleted. The batch is
+                                ' still released.
+                                If err > 0 Then
+                                    MessageBox("curErr = " & err)
+                                    errored = True
                                 Else
-                                End If
-                                GiveMultipleFeedback(red, uidl, statuses, err, errored)
-                                Dim j As Integer = 0
-                                ' Walks the batch from its last entry to its first. Each
-                                ' SafeMailItem is released and cleared after its message has been
-                                ' handled.
-                                For j = 0 To red.Length - 1
-                                    Dim to_free As Object = red.Length - 1 - j
-                                    Dim curRED As Object = red(to_free)
-                                    If Not curRED Is Nothing Then
-                                        ' When err is above zero after the feedback call, no
-                                        ' message in the batch is moved or deleted. The batch is
-                                        ' still released.
-                                        If err > 0 Then
-                                            MessageBox("curErr = " & err)
-                                            errored = True
+                                    Dim tmpRED As SafeMailItem = curRED
+                                    Dim tmp_msg As Outlook.MailItem = tmpRED.Item
+                                    Dim folder As Outlook.MAPIFolder = tmp_msg.Parent
+                                    If STATUS = WS_GOOD Then
+                                        MoveGood(tmp_msg, folder)
+                                    ElseIf STATUS = WS_SPAM Then
+                                        If Not (folder.Name.Equals("Deleted Items")) Then
+                                            tmp_msg.Delete()
                                         Else
-                                            Dim tmpRED As SafeMailItem = curRED
-                                            Dim tmp_msg As Outlook.MailItem = tmpRED.Item
-                                            Dim folder As Outlook.MAPIFolder = tmp_msg.Parent
-                                            If STATUS = WS_GOOD Then
-                                                MoveGood(tmp_msg, folder)
-                                            ElseIf STATUS = WS_SPAM Then
-                                                If Not (folder.Name.Equals("Deleted Items")) Then
-                                                    tmp_msg.Delete()
-                                                Else
-                                                    ' The Deleted Items notice appears once. After that,
-                                                    ' showDeletedMessage stays 1 for the life of this
-                                                    ' object.
-                                                    If showDeletedMessage = 0 Then
-                                                        MessageBox("This message is currently in your Deleted Items folder.  " _
-                                                                & "The Aldalix Plugin is leaving the message where it is, but " _
-                                                                & "it is recording your decision about this message.  " _
-                                                                & "This message will not be shown again during this Outlook Session.")
-                                                        showDeletedMessage = 1
-                                                    End If
-                                                End If
-                                            Else
-                                                MessageBox("not deleting or moving b/c status = " & STATUS)
+                                            ' The Deleted Items notice appears once. After that,
+                                            ' showDeletedMessage stays 1 for the life of this
+                                            ' object.
+                                            If showDeletedMessage = 0 Then
+                                                MessageBox("This message is currently in your Deleted Items folder.  " _
+                                                        & "The Aldalix Plugin is leaving the message where it is, but " _
+                                                        & "it is recording your decision about this message.  " _
+                                                        & "This message will not be shown again during this Outlook Session.")
+                                                showDeletedMessage = 1
                                             End If
                                         End If
-                                        System.Runtime.InteropServices.Marshal.ReleaseComObject(red(to_free))
-                                        red(to_free) = Nothing
+                                    Else
+                                        MessageBox("not deleting or moving b/c status = " & STATUS)
                                     End If
-                                Next j
-                                red = New SafeMailItem(FILLSIZE - 1) {}
-                                uidl = New String(FILLSIZE - 1) {}
-                                statuses = New Integer(FILLSIZE - 1) {}
-                                filled = 0
+                                End If
+                                System.Runtime.InteropServices.Marshal.ReleaseComObject(red(to_free))
+                                red(to_free) = Nothing
                             End If
-                        End If
+                        Next j
+                        red = New SafeMailItem(FILLSIZE - 1) {}
+                        uidl = New String(FILLSIZE - 1) {}
+                        statuses = New Integer(FILLSIZE - 1) {}
+                        filled = 0
                     End If
                 Next
             End If

@@ -11,7 +11,9 @@ Public Class FeedbackTests
             host.Click("Filter Mail")
             ' d.eml was never filtered: the server answers 13 and the add-in checks it, then resends.
             host.Mail("Personal Folders/Deleted Items", "d.eml", "eve@ads.example", "Offer", "hello")
-            host.SelectItems("Personal Folders/Inbox/Aldalix Questionable/a.eml", "Personal Folders/Deleted Items/d.eml")
+            ' A note selected last must not keep the mail before it from being sent.
+            File.WriteAllText(Path.Combine(host.Mailbox, "Personal Folders", "Inbox", "note.txt"), "call Bob")
+            host.SelectItems("Personal Folders/Inbox/Aldalix Questionable/a.eml", "Personal Folders/Deleted Items/d.eml", "Personal Folders/Inbox/note.txt")
             host.Click("Delete as Spam")
             Assert.Equal({"a.eml", "d.eml"}, host.Files("Personal Folders/Deleted Items"))
 
@@ -42,6 +44,25 @@ Public Class FeedbackTests
             Dim log As String = File.ReadAllText(Path.Combine(host.AppData, "gogodebug.txt"))
             Assert.Contains("giving feedback on array, length20", log)
             Assert.Contains("giving feedback on array, length5", log)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AConnectionLostWhileFeedbackIsResentEndsWithoutAnError()
+        Using host As New TestHost(folders:={"Personal Folders/Inbox"})
+            ' The second feedback call (the first is refused for its stale hash) answers 13 for
+            ' d.eml; after it the server cannot be reached, so the resend fails.
+            Dim link As New FailingLink(host.Port, "giveMultipleFeedbackUidl", 2)
+            host.WriteIni("include=#@default#inbox")
+            File.WriteAllText(Path.Combine(host.AppData, "gogo.ini"), File.ReadAllText(Path.Combine(host.AppData, "gogo.ini")).Replace(":" & host.Port & "/", ":" & link.Port & "/"))
+            host.Mail("Personal Folders/Inbox", "a.eml", "bob@ads.example", "News", "hello")
+            host.Start()
+            host.Click("Filter Mail")
+            host.Mail("Personal Folders/Inbox", "d.eml", "eve@ads.example", "Offer", "hello")
+            host.SelectItems("Personal Folders/Inbox/Aldalix Questionable/a.eml", "Personal Folders/Inbox/d.eml")
+            host.Click("Delete as Spam")
+            Assert.Equal({"a.eml", "d.eml"}, host.Files("Personal Folders/Deleted Items"))
+            Assert.DoesNotContain("Exception", host.BoxTexts())
         End Using
     End Sub
 
@@ -106,5 +127,41 @@ Public Class FeedbackTests
             Assert.Equal("Sorry, but it seems as though Aldalix has not processed this message.  Please filter your mail, and then ask why again.", host.BoxTexts())
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Passes the add-in's calls on to the test's server until it has passed on the given number
+    ''' of calls to operation; after that it drops every call unanswered.
+    ''' </summary>
+    Private Class FailingLink
+        Private ReadOnly listener As New Net.HttpListener
+        Public ReadOnly Port As Integer = TestHost.FreePort()
+
+        Public Sub New(ByVal serverPort As Integer, ByVal operation As String, ByVal calls As Integer)
+            listener.Prefixes.Add("http://127.0.0.1:" & Port & "/")
+            listener.Start()
+            Dim worker As New Threading.Thread(
+                Sub()
+                    While True
+                        Dim context As Net.HttpListenerContext = listener.GetContext()
+                        Dim request As New MemoryStream
+                        context.Request.InputStream.CopyTo(request)
+                        If calls = 0 Then
+                            context.Response.Abort()
+                            Continue While
+                        End If
+                        Using web As New Net.WebClient
+                            web.Headers("Content-Type") = context.Request.ContentType
+                            web.Headers("SOAPAction") = context.Request.Headers("SOAPAction")
+                            Dim reply() As Byte = web.UploadData("http://127.0.0.1:" & serverPort & context.Request.RawUrl, request.ToArray())
+                            context.Response.ContentType = web.ResponseHeaders("Content-Type")
+                            context.Response.OutputStream.Write(reply, 0, reply.Length)
+                        End Using
+                        context.Response.Close()
+                        If Text.Encoding.UTF8.GetString(request.ToArray()).Contains(operation) Then calls -= 1
+                    End While
+                End Sub) With {.IsBackground = True}
+            worker.Start()
+        End Sub
+    End Class
 
 End Class

@@ -35,10 +35,7 @@ Public Class TestHost
         File.WriteAllText(Path.Combine(serverDir, "server.ini"), If(serverIni, TestHost.ServerIni))
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "spamwords.txt"), Path.Combine(serverDir, "spamwords.txt"))
         Server = New FilterServer(serverDir)
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
+        Port = FreePort()
         Server.Start(Port)
         Dim install As String = Path.Combine(Root, "programs", "Aldalix", "Aldalix Outlook Plugin")
         Directory.CreateDirectory(install)
@@ -49,6 +46,13 @@ Public Class TestHost
         Dim watcher As New Threading.Thread(AddressOf CloseBoxes) With {.IsBackground = True}
         watcher.Start()
     End Sub
+
+    Public Shared Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        FreePort = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+    End Function
 
     Private Sub CloseBoxes()
         While watching
