@@ -148,98 +148,100 @@ Partial Public Class Connect
 				MessageBox("Error: Can't find gogo.ini in directory " + Environment.CurrentDirectory)
 				'can't find configuration file
 			Else
-				Dim myStreamReader As New IO.StreamReader("gogo.ini")
-				Dim uLine As String = Nothing
-				Dim email As String = Nothing
-				Dim password As String = Nothing
-				Dim line As String
+				Using myStreamReader As New IO.StreamReader("gogo.ini")
+					Dim uLine As String = Nothing
+					Dim email As String = Nothing
+					Dim password As String = Nothing
+					Dim line As String
 
-				Do
-					line = myStreamReader.ReadLine()
-					If Not line Is Nothing Then
-						Dim delimStr As String = "="
-						Dim delimiter As Char() = delimStr.ToCharArray()
-						Dim parts() As String = line.Split(delimiter)
+					Do
+						line = myStreamReader.ReadLine()
+						If Not line Is Nothing Then
+							Dim delimStr As String = "="
+							Dim delimiter As Char() = delimStr.ToCharArray()
+							' A value keeps any "=" of its own, as in a URL's query string.
+							Dim parts() As String = line.Split(delimiter, 2)
 
-						If parts.Length >= 2 Then
-							Dim key As String = parts(0)
-							Dim value As String = parts(1)
-							If key.ToLower.Equals("url") Then
-								Me.webServiceUrl = value
-								' service must already exist here. From this point every call
-								' goes to the URL from the file, exactly as written.
-								service.Url = Me.webServiceUrl
-								debug("web service URL (this is case sensitive): " + service.Url)
-							ElseIf key.ToLower.Equals("auto2k") Then
-								' A line with the auto2k key creates MAPIUtils whatever its
-								' value is.
-								utils = New Redemption.MAPIUtils
-							ElseIf key.ToLower.Equals("exclude") Then
+							If parts.Length >= 2 Then
+								Dim key As String = parts(0)
+								Dim value As String = parts(1)
+								If key.ToLower.Equals("url") Then
+									Me.webServiceUrl = value
+									' service must already exist here. From this point every call
+									' goes to the URL from the file, exactly as written.
+									service.Url = Me.webServiceUrl
+									debug("web service URL (this is case sensitive): " + service.Url)
+								ElseIf key.ToLower.Equals("auto2k") Then
+									' A line with the auto2k key creates MAPIUtils whatever its
+									' value is.
+									utils = New Redemption.MAPIUtils
+								ElseIf key.ToLower.Equals("exclude") Then
 
-								Dim folderList As String = value
-								Dim delimStr2 As String = ","
-								Dim delimiter2 As Char() = delimStr2.ToCharArray()
-								Dim singleFolders() As String = folderList.Split(delimiter2)
+									Dim folderList As String = value
+									Dim delimStr2 As String = ","
+									Dim delimiter2 As Char() = delimStr2.ToCharArray()
+									Dim singleFolders() As String = folderList.Split(delimiter2)
 
-								Dim count As Integer = 0
-								For Each singleFolder As String In singleFolders
+									Dim count As Integer = 0
+									For Each singleFolder As String In singleFolders
 
-									' Names are lower-cased and trimmed. An empty entry, as in
-									' "a,,b", is kept as "".
-									Dim folderName As String = singleFolder.ToLower.Trim()
-									Me.excludedFolders.Add(folderName)
-								Next
-							ElseIf key.ToLower.Equals("include") Then
-								Dim folderList As String = value
-								Dim delimStr2 As String = ","
-								Dim delimiter2 As Char() = delimStr2.ToCharArray()
-								Dim singleFolders() As String = folderList.Split(delimiter2)
-
-
-								' Each entry is a folder path with "#" between levels.
-								' "#@default#inbox#sub" becomes [name of default store's top
-								' folder, "inbox", "sub"]. One leading "#" is removed and
-								' empty parts are skipped, so "a##b" gives ["a", "b"].
-								For Each singleFolder As String In singleFolders
-									Dim folderString As String = singleFolder.ToLower.Trim()
-									If folderString.StartsWith("#") Then
-										folderString = folderString.Substring(1)
-									End If
-									debug("folder string to include: " + folderString)
-									Dim delimStr3 As String = "#"
-									Dim delimiter3 As Char() = delimStr3.ToCharArray()
-									Dim parts2() As String = folderString.Split(delimiter3)
-
-
-									Dim singleFolder2 As New ArrayList
-
-									For Each part As String In parts2
-
-										If (Not part.Equals("")) Then
-
-											If part.Equals("@default") Then
-
-												' This needs OutlookNoEvents to be set, so
-												' OnConnection must run before GetConfiguration.
-												' "@default" is replaced by the lower-cased name of
-												' the folder that holds the default inbox.
-												Dim defaultFolder As Outlook.MAPIFolder = OutlookNoEvents.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
-												Dim topPar As Outlook.MAPIFolder = defaultFolder.Parent
-												part = topPar.Name.ToString().ToLower()
-											End If
-											singleFolder2.Add(part)
-										End If
+										' Names are lower-cased and trimmed. An empty entry, as in
+										' "a,,b", is kept as "".
+										Dim folderName As String = singleFolder.ToLower.Trim()
+										Me.excludedFolders.Add(folderName)
 									Next
-									printArray(singleFolder2)
-									Me.includedFolders.Add(singleFolder2)
-								Next
+								ElseIf key.ToLower.Equals("include") Then
+									Dim folderList As String = value
+									Dim delimStr2 As String = ","
+									Dim delimiter2 As Char() = delimStr2.ToCharArray()
+									Dim singleFolders() As String = folderList.Split(delimiter2)
+
+
+									' Each entry is a folder path with "#" between levels.
+									' "#@default#inbox#sub" becomes [name of default store's top
+									' folder, "inbox", "sub"]. One leading "#" is removed and
+									' empty parts are skipped, so "a##b" gives ["a", "b"].
+									For Each singleFolder As String In singleFolders
+										Dim folderString As String = singleFolder.ToLower.Trim()
+										If folderString.StartsWith("#") Then
+											folderString = folderString.Substring(1)
+										End If
+										debug("folder string to include: " + folderString)
+										Dim delimStr3 As String = "#"
+										Dim delimiter3 As Char() = delimStr3.ToCharArray()
+										Dim parts2() As String = folderString.Split(delimiter3)
+
+
+										Dim singleFolder2 As New ArrayList
+
+										For Each part As String In parts2
+
+											If (Not part.Equals("")) Then
+
+												If part.Equals("@default") Then
+
+													' This needs OutlookNoEvents to be set, so
+													' OnConnection must run before GetConfiguration.
+													' "@default" is replaced by the lower-cased name of
+													' the folder that holds the default inbox.
+													Dim defaultFolder As Outlook.MAPIFolder = OutlookNoEvents.Session.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderInbox)
+													Dim topPar As Outlook.MAPIFolder = defaultFolder.Parent
+													part = topPar.Name.ToString().ToLower()
+												End If
+												singleFolder2.Add(part)
+											End If
+										Next
+										printArray(singleFolder2)
+										Me.includedFolders.Add(singleFolder2)
+									Next
+								End If
 							End If
 						End If
-					End If
 
-				Loop While Not line Is Nothing
+					Loop While Not line Is Nothing
 
-				myStreamReader.Close()
+					myStreamReader.Close()
+				End Using
 
 
 			End If
@@ -639,6 +641,7 @@ Partial Public Class Connect
                ' error is shown.
                myUser = New Redemption.SafeCurrentUser
                userType = myUser.Type
+               myUser.Cleanup()
                GetDataFromFile()
                ' Registration runs when any one of the three values is missing.
                If (Not (username = Nothing)) And (Not (password = Nothing)) And (Not (eaddress = Nothing)) Then

@@ -202,7 +202,8 @@ Partial Public Class Connect
 
             If (Not oStandardBar Is Nothing) Then
 
-                For i = 1 To (oStandardBar.Controls.Count)
+                ' From the last control down, so a deletion does not shift the ones still to come.
+                For i = (oStandardBar.Controls.Count) To 1 Step -1
                     Dim oControl As Microsoft.Office.Core.CommandBarControl
                     oControl = oStandardBar.Controls.Item(i)
                     oControl = oStandardBar.Controls.Item(i)
@@ -502,6 +503,7 @@ Partial Public Class Connect
             ' the last one.
             Me.movedq = 0
             Me.currentMessage = 0
+            Me.total = 0
             If (Not Me.halt) Then
                 ' For a String, = Nothing is also True for "", so an empty username is treated
                 ' as no account.

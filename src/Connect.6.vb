@@ -278,8 +278,7 @@ Partial Public Class Connect
                     Dim cont As Boolean = True
                     Dim index As Integer = 0
                     ' The first call plus the calls at index 1 to 3 make four tries. At index
-                    ' 4 the message is shown, but one more call still follows before the loop
-                    ' ends, so err reflects that last call.
+                    ' 4 the message is shown and the loop ends, so err is the status shown.
                     While Not status = 8 And cont
                         index += 1
                         If index = 4 Then
@@ -308,6 +307,7 @@ Partial Public Class Connect
                             Else
                                 MessageBox("Error giving feedback #" & status & vbCrLf & "username = " & username & ", md5= " & md5 & ", uidl = " & uidl & ", status = " & i, suppress)
                             End If
+                            Exit While
                         ElseIf status = 5 Then
                             time = service.getTime(username)
                             md5 = password & time

@@ -81,7 +81,9 @@ Partial Public Class Connect
                 Dim stm As Stream = assy.GetManifestResourceStream(strIdentifier)
                 If Not (stm Is Nothing) Then
                     Dim sr As StreamReader = New StreamReader(stm)
-                    Dim asdf As New System.Drawing.Bitmap(sr.BaseStream)
+                    ' A bitmap read from a stream needs that stream while it lives, so a copy
+                    ' is kept and the stream closed.
+                    Dim asdf As New System.Drawing.Bitmap(New System.Drawing.Bitmap(sr.BaseStream))
                     sr.Close()
                     Return asdf
                 End If

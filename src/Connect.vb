@@ -322,10 +322,10 @@ Try
 
             Catch e2 As Exception
                 MessageBox("Error 102 " & e2.ToString & vbCrLf & e2.StackTrace)
+                total = 0
             End Try
-            ' The progress thread is started only when there are messages. With a count of
-            ' zero, or when counting fails and total keeps its old value, this decision uses
-            ' that value.
+            ' The progress thread is started only when there are messages. A count of zero,
+            ' which a failed count also leaves, starts nothing.
             If total > 0 Then
                 threadStop = False
                 myThread = New Threading.Thread(AddressOf progress)
