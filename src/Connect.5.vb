@@ -528,10 +528,12 @@ Partial Public Class Connect
                 ' Maximum (total) at or above Minimum 1 in progress.
                 If (total > 0) Then
                     Me.threadStop = False
+                    Me.progressHidden = False
                     Dim t As Thread
                     ' The dialog runs its own message loop on this new thread while
                     ' CheckMessages runs on the calling thread.
                     t = New Thread(AddressOf progress)
+                    Me.progressThread = t
                     t.Start()
                     CheckMessages(selection)
                 End If

@@ -12,6 +12,9 @@ Partial Public Class Connect
     Private Sub MessageBox(ByVal text As String, Optional ByVal suppress As Boolean = False)
         debug(text)
         If Not suppress Then
+            If progressHidden Then
+                EndProgress()
+            End If
             System.Windows.Forms.MessageBox.Show(text, "Aldalix")
         End If
     End Sub
@@ -64,6 +67,7 @@ Partial Public Class Connect
         Else
             recurseFolders(OutlookNoEvents.Session.Folders, md5, Nothing, "")
         End If
+        EndProgress()
         form1.Hide()
         WriteMessageData()
         showMotd()
@@ -198,21 +202,38 @@ Partial Public Class Connect
     End Sub
 
     ''' <summary>
-    ''' Set when the progress dialog was hidden before it was up; the next dialog then closes at once.
+    ''' Asks the progress dialog to close: set by a Hide from another thread and when a run ends (a
+    ''' run that ends before its dialog is made hides the form that dialog replaces, which is not
+    ''' visible, so that Hide does nothing). A dialog not up yet closes as soon as it is. Each run
+    ''' clears it before it starts its dialog.
     ''' </summary>
     Private progressHidden As Boolean = False
 
+    ''' <summary>The thread of the latest run's progress dialog.</summary>
+    Private progressThread As Threading.Thread
+
+    ''' <summary>
+    ''' Asks the progress dialog to close and, from another thread, waits until it is gone: under
+    ''' Mono a modal window that comes up while another thread's dialog is open or closing can
+    ''' leave that dialog open for good. A run's end and a box after a Hide wait here.
+    ''' </summary>
+    Private Sub EndProgress()
+        progressHidden = True
+        If Not progressThread Is Nothing AndAlso Not progressThread Is Threading.Thread.CurrentThread Then
+            progressThread.Join(10000)
+        End If
+    End Sub
+
     ''' <summary>
     ''' The progress dialog runs ShowDialog on its own thread, and hiding it from the filtering
-    ''' thread blocks under Mono. A Hide from another thread closes it on its own thread instead,
-    ''' and a Hide that comes before the dialog is up closes it as soon as it is shown.
+    ''' thread blocks under Mono. A Hide from another thread only asks for the close, and the dialog
+    ''' closes itself on its own thread.
     ''' </summary>
     Private Class ProgressForm
         Inherits Form
         Private ReadOnly addIn As Connect
         Private ReadOnly dialogThread As Threading.Thread = Threading.Thread.CurrentThread
-        ''' <summary>0 until it is shown, 1 while it is up, 2 once it is closed.</summary>
-        Private state As Integer = 0
+        Private WithEvents closer As New Windows.Forms.Timer With {.Interval = 50}
 
         Public Sub New(ByVal addIn As Connect)
             Me.addIn = addIn
@@ -220,35 +241,24 @@ Partial Public Class Connect
 
         Protected Overrides Sub SetVisibleCore(ByVal value As Boolean)
             If Not value And Not Threading.Thread.CurrentThread Is dialogThread Then
-                SyncLock addIn
-                    If state = 1 Then
-                        BeginInvoke(New MethodInvoker(AddressOf Close))
-                    ElseIf state = 0 Then
-                        addIn.progressHidden = True
-                    End If
-                End SyncLock
+                addIn.progressHidden = True
                 Exit Sub
             End If
             MyBase.SetVisibleCore(value)
         End Sub
 
-        ' Shown is raised before ShowDialog's message loop runs, so the close is posted to it.
+        ' Once the dialog is up, its own timer closes it when a close is asked for, whether the
+        ' request came before or after it was shown.
         Protected Overrides Sub OnShown(ByVal e As EventArgs)
             MyBase.OnShown(e)
-            SyncLock addIn
-                state = 1
-                If addIn.progressHidden Then
-                    addIn.progressHidden = False
-                    BeginInvoke(New MethodInvoker(AddressOf Close))
-                End If
-            End SyncLock
+            closer.Start()
         End Sub
 
-        Protected Overrides Sub OnFormClosed(ByVal e As FormClosedEventArgs)
-            SyncLock addIn
-                state = 2
-            End SyncLock
-            MyBase.OnFormClosed(e)
+        Private Sub closer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles closer.Tick
+            If addIn.progressHidden Then
+                closer.Stop()
+                Close()
+            End If
         End Sub
     End Class
 

@@ -217,10 +217,13 @@ debug("tick handler")
             pBar1.Step = 1
             currentMessage = 0
             threadStop = False
+            progressHidden = False
             myThread = New Threading.Thread(AddressOf progress)
+            progressThread = myThread
             myThread.Start()
             serviceid = RegisterWithService()
             FilterArray(serviceid, messages)
+            EndProgress()
 form1.Hide()
             WriteMessageData()
         End If
@@ -328,7 +331,9 @@ Try
             ' which a failed count also leaves, starts nothing.
             If total > 0 Then
                 threadStop = False
+                progressHidden = False
                 myThread = New Threading.Thread(AddressOf progress)
+                progressThread = myThread
                 myThread.Start()
                 CheckMessages(Nothing)
             End If
