@@ -1,7 +1,6 @@
 Imports Extensibility
 Imports System.Runtime.InteropServices
 Imports Outlook = Microsoft.Office.Interop.Outlook
-Imports MSOutlook = Microsoft.Office.Interop.Outlook
 Imports Office = Microsoft.Office.Core
 Imports Redemption
 Imports System.Data.SqlClient

@@ -5,7 +5,7 @@ Imports System.Runtime.InteropServices
 Imports Microsoft.Office.Core
 Imports Microsoft.Office.Interop.Outlook
 Imports Outlook = Microsoft.Office.Interop.Outlook
-Imports NotInterestingExtensibility = Extensibility
+Imports Extensibility
 Imports System.Data.Odbc
 Imports System.Threading
 Imports System.Security.Cryptography
@@ -17,7 +17,7 @@ Imports Redemption
 Imports Aldalix.com.aldalix.soap
 
 Partial Public Class Connect
-    Implements NotInterestingExtensibility.IDTExtensibility2
+    Implements Extensibility.IDTExtensibility2
 
     Public Sub FilterSelected(ByVal md5 As String)
         Dim e As Outlook.MailItem
