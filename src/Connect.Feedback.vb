@@ -18,7 +18,7 @@ Partial Public Class Connect
 
                 ' time is never assigned before this line, so it is 0 and the first hash is of
                 ' the password followed by "0". A fresh server time is fetched only after
-                ' status 5.
+                ' WS_NO_TIME.
                 Dim time As Long
                 Dim pass As String
                 pass = password & time
@@ -30,14 +30,14 @@ Partial Public Class Connect
                     Dim responce As String = ""
                     Try
                         ' An exception here leaves ar as Nothing, and that is treated below as
-                        ' status 7.
+                        ' WS_SERVER_ERROR.
                         ar = service.getDecision(username, pass, uidl)
                     Catch e As Exception
 
                     End Try
                     Dim status As Integer = 0
                     If ar Is Nothing Then
-                        status = 7
+                        status = WS_SERVER_ERROR
                     Else
                         status = ar(0)
                         responce = ar(1)
@@ -46,27 +46,27 @@ Partial Public Class Connect
                     Dim index As Integer = 0
                     Dim e2 As Exception = Nothing
                     Me.debug("about to start loop")
-                    ' Status 8 is the only success. The first call above plus the calls at
-                    ' index 1 and 2 make three tries in all. At index 3 the last status is
+                    ' WS_SERVER_SUCCESS is the only success. The first call above plus the calls
+                    ' at index 1 and 2 make three tries in all. At index 3 the last status is
                     ' shown and Nothing is returned without setting err.
-                    While Not status = 8 And cont
+                    While Not status = WS_SERVER_SUCCESS And cont
                         index += 1
                         If index = 3 Then
                             cont = False
-                            If status = 6 Then
+                            If status = WS_INVALID_PASSWORD Then
                                 MessageBox("It seems as though you have an invalid password with the Aldalix Server.  If this error continues, locate userinfo.txt on your hard drive, and delete this file.")
-                            ElseIf status = 7 Then
+                            ElseIf status = WS_SERVER_ERROR Then
                                 MessageBox("There seems to be an error (1001) with the Aldalix Server.  ErrorMsg: " & responce)
-                            ElseIf status = 8 Then
+                            ElseIf status = WS_SERVER_SUCCESS Then
                                 'already filtered, remove spam if it checks out
-                            ElseIf status = 10 Then
+                            ElseIf status = WS_UNKNOWN_USER Then
                                 MessageBox("There seems to be a problem with your account.  Namely, the Aldalix Server does not know about a user named " & username & ".  If this error continues, locate userinfo.txt on your hard drive, and delete the file.")
-                            ElseIf status = 5 Then
+                            ElseIf status = WS_NO_TIME Then
                                 MessageBox("There seems to be an error (1002) with the Aldalix Server.")
                                 time = service.getTime(username)
                                 pass = password & time
                                 pass = getHash(pass)
-                            ElseIf status = 13 Then
+                            ElseIf status = WS_UNKNOWN_MESSAGE Then
                                 MessageBox("Sorry, but it seems as though Aldalix has not processed this message.  Please filter your mail, and then ask why again.")
                                 Me.debug("Aldalix has not processed this message.  UIDL: " & uidl)
                             ElseIf status = -1 Then
@@ -80,9 +80,9 @@ Partial Public Class Connect
                             End If
                             Return Nothing
                         End If
-                        ' Status 5 means the server time is stale, so the hash is rebuilt from
-                        ' a fresh getTime before the next try.
-                        If status = 5 Then
+                        ' WS_NO_TIME means the server time is stale, so the hash is rebuilt from a
+                        ' fresh getTime before the next try.
+                        If status = WS_NO_TIME Then
                             time = service.getTime(username)
                             pass = password & time
                             pass = getHash(pass)
@@ -96,7 +96,7 @@ Partial Public Class Connect
                             e2 = e
                         End Try
                     End While
-                    If status <> 8 Then
+                    If status <> WS_SERVER_SUCCESS Then
                         err = status
                         Return "There was an error gathering extra information."
                     Else
@@ -279,45 +279,45 @@ Partial Public Class Connect
                     Dim index As Integer = 0
                     ' The first call plus the calls at index 1 to 3 make four tries. At index
                     ' 4 the message is shown and the loop ends, so err is the status shown.
-                    While Not status = 8 And cont
+                    While Not status = WS_SERVER_SUCCESS And cont
                         index += 1
                         If index = 4 Then
                             cont = False
-                            If status = 6 Then
+                            If status = WS_INVALID_PASSWORD Then
                                 MessageBox("It seems as though you have an invalid password with the Aldalix Server.  If this error continues, locate userinfo.txt on your hard drive, and delete this file.", suppress)
-                            ElseIf status = 7 Then
+                            ElseIf status = WS_SERVER_ERROR Then
                                 MessageBox("There seems to be an error (1003) with the Aldalix Server.", suppress)
-                            ElseIf status = 8 Then
+                            ElseIf status = WS_SERVER_SUCCESS Then
                                 'already filtered, remove spam if it checks out
-                            ElseIf status = 10 Then
+                            ElseIf status = WS_UNKNOWN_USER Then
                                 MessageBox("There seems to be a problem with your account.  Namely, the Aldalix Server does not know about a user named " & username & ".  If this error continues, locate userinfo.txt on your hard drive, and delete the file.", suppress)
-                            ElseIf status = 5 Then
+                            ElseIf status = WS_NO_TIME Then
                                 MessageBox("There seems to be an error (1004) with the Aldalix Server.", suppress)
                                 time = service.getTime(username)
                                 md5 = password & time
                                 md5 = getHash(md5)
-                            ElseIf status = 13 Then
+                            ElseIf status = WS_UNKNOWN_MESSAGE Then
                                 MessageBox("Unknown Message Error from Aldalix Web Service", suppress)
                             ElseIf status = -1 Then
                                 MessageBox("Sorry, but the Aldalix server is currently not responding.  This is possibly because it is under heavy load, so please try again.")
                             ElseIf status = 0 And Not responce Is Nothing Then
                                 MessageBox("There was an error connecting to the Aldalix Enterprise Server: " & vbCrLf & responce)
-                            ElseIf status = 16 Then
+                            ElseIf status = WS_DATABASE_ERROR Then
                                 MessageBox("There is a problem with the Aldalix Server. (Error: 16)")
                             Else
                                 MessageBox("Error giving feedback #" & status & vbCrLf & "username = " & username & ", md5= " & md5 & ", uidl = " & uidl & ", status = " & i, suppress)
                             End If
                             Exit While
-                        ElseIf status = 5 Then
+                        ElseIf status = WS_NO_TIME Then
                             time = service.getTime(username)
                             md5 = password & time
                             md5 = getHash(md5)
                         End If
 
                         Try
-                            ' Status 13 means the server does not know the message. SpamCheck
-                            ' submits it before feedback is resent.
-                            If status = 13 Then
+                            ' WS_UNKNOWN_MESSAGE means the server does not know the message.
+                            ' SpamCheck submits it before feedback is resent.
+                            If status = WS_UNKNOWN_MESSAGE Then
                                 Dim statr As Integer = SpamCheck(red, md5)
                             End If
                         Catch e As Exception
@@ -331,7 +331,7 @@ Partial Public Class Connect
                     End While
                     ' err is 0 on success, otherwise the last status seen. It is -1 when no
                     ' username is set.
-                    If status <> 8 Then
+                    If status <> WS_SERVER_SUCCESS Then
                         err = status
                     Else
                         err = 0

@@ -323,12 +323,12 @@ Partial Public Class Connect
             Try
 
                 Dim message_ As String = Red.Fields(FIELD_PR_TRANSPORT_MESSAGE_HEADERS)
-                ' When there are no transport headers, non-"EX" users get 2. "EX" users fall
-                ' through and get 7.
+                ' When there are no transport headers, non-"EX" users get WS_GOOD. "EX" users fall
+                ' through and get WS_SERVER_ERROR.
                 If message_ Is Nothing Then
                     If userType.Equals("EX") Then
                     Else
-                        Return 2
+                        Return WS_GOOD
                     End If
                 Else
 
@@ -386,18 +386,18 @@ Partial Public Class Connect
                     ' The label text is saved so that each retry replaces the previous "Retry"
                     ' suffix instead of adding another one.
                     Dim text As String = progressLabel.Text
-                    ' Up to five calls are made, and only while the status is above 4, so a result
-                    ' of 4 or less ends the loop at once. With the 10-second timeout each call can
+                    ' Up to five calls are made, and only while the status is above WS_UNLISTED, so a
+                    ' verdict ends the loop at once. With the 10-second timeout each call can
                     ' wait, a run of timeouts holds this message for about 50 seconds.
-                    While k < 5 And status2 > 4
+                    While k < 5 And status2 > WS_UNLISTED
 
                         Try
                             status2 = service.checkSpamOutlook(username, md5, message_, msg, html, mid)
                             debug("filtering message " & mid & ", and status = " & status2)
-                            ' For status 5 or 6 the hash is rebuilt from the password plus the
+                            ' For WS_NO_TIME or WS_INVALID_PASSWORD the hash is rebuilt from the password plus the
                             ' server's current time before the next try. The loop condition lets
                             ' that retry happen.
-                            If status2 = 5 Or status2 = 6 Then
+                            If status2 = WS_NO_TIME Or status2 = WS_INVALID_PASSWORD Then
                                 Dim kk As Long = service.getTime(username)
                                 md5 = password & kk
                                 md5 = getHash(md5)
@@ -423,12 +423,13 @@ Partial Public Class Connect
                     ' The final status is recorded even when it is an error or a timeout.
                     AddCurrentData(mid, status2)
 
-                    ' Statuses below WS_UNLISTED are returned as they are, and unlisted becomes 3.
+                    ' Statuses below WS_UNLISTED are returned as they are, and unlisted becomes
+                    ' WS_QUESTIONABLE.
                     ' Every other status hides the progress form and stops the run.
                     If status2 < Me.WS_UNLISTED Then
                         Return status2
                     ElseIf status2 = Me.WS_UNLISTED Then
-                        Return 3
+                        Return WS_QUESTIONABLE
                     Else
                         If status2 = Me.WS_NO_TIME Then
                             form1.Hide()
@@ -472,11 +473,11 @@ Partial Public Class Connect
                 End If
             Catch e As System.Exception
                 MessageBox("Error 111b " & e.ToString & vbCrLf & e.StackTrace)
-                Return 7
+                Return WS_SERVER_ERROR
             End Try
         End If
         ' Reached after an error status, when threadStop was already set, or when an "EX" user's
         ' message has no headers.
-        Return 7
+        Return WS_SERVER_ERROR
     End Function
 End Class

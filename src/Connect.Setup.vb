@@ -524,35 +524,35 @@ Partial Public Class Connect
                    Dim caught As Exception = Nothing
                    Dim counter As Integer = 1
                    Dim writeUserInfo As Boolean = True
-                   If Not statuscode = 8 Then
-                       While ((Not (statuscode = 8)) And (count < 4))
+                   If Not statuscode = WS_SERVER_SUCCESS Then
+                       While ((Not (statuscode = WS_SERVER_SUCCESS)) And (count < 4))
                            count = count + 1
                            MessageBox("Now registering with server as '" + username + "'")
                            Try
 
                                statuscode = service.createUserHashed(username, password, email)
 
-                               If statuscode = 9 Then
+                               If statuscode = WS_DUPLICATE_ENTRY Then
                                    'not good enough
                                    counter += 1
                                    username = email + counter.ToString()
                                    If counter < 50 Then
                                        count -= 1
                                    End If
-                               ElseIf (Not (statuscode = 8)) Then
+                               ElseIf (Not (statuscode = WS_SERVER_SUCCESS)) Then
                                    MessageBox("Error 701, statuscode: " + statuscode.ToString())
                                End If
                            Catch caughtExcept As Exception
                                MessageBox("Error 702: " + caughtExcept.ToString())
                            End Try
-                           If Not statuscode = 8 Then
+                           If Not statuscode = WS_SERVER_SUCCESS Then
                                username = email + counter.ToString()
                            End If
                        End While
                    End If
 
                    ' Only a registration the server acknowledged is written.
-                   writeUserInfo = (statuscode = 8)
+                   writeUserInfo = (statuscode = WS_SERVER_SUCCESS)
                    If writeUserInfo Then
                        'created successfully
                        MessageBox("Successfully created account with username: " + username + ", and password: " + password)

@@ -72,16 +72,16 @@ Partial Public Class Connect
                 Dim result As Integer = 100
                 Dim lastEx As Exception = Nothing
                 service.Timeout = 10000
-                ' At most two calls are made. The loop repeats only while result is above 4, and
-                ' the starting value of 100 forces the first call.
-                While counter < 2 And result > 4
+                ' At most two calls are made. The loop repeats only while result is above
+                ' WS_UNLISTED, and the starting value of 100 forces the first call.
+                While counter < 2 And result > WS_UNLISTED
                     Try
                         result = service.checkSpamOutlook(username, md5, a, body, htmlbody, msgID)
                         debug("filtering message " & msgID & ", and status = " & result)
-                        ' Codes 5 and 6 make a fresh hash of the password joined with the server's
+                        ' WS_NO_TIME and WS_INVALID_PASSWORD make a fresh hash of the password joined with the server's
                         ' time; for example, password "pw" at time 1234 gives getHash("pw1234").
                         ' md5 is ByVal, so the new value lives only for this call's retry.
-                        If result = 5 Or result = 6 Then
+                        If result = WS_NO_TIME Or result = WS_INVALID_PASSWORD Then
                             ' it could be that this password has expired; while this
                             ' does not happen too often, we must now change the password
                             ' and try again.
@@ -310,7 +310,7 @@ Partial Public Class Connect
         service.Timeout = 12000
         ' The retry decision looks only at result(0), which carries the status for the whole
         ' batch. At most two calls are made, and the 100 in every slot forces the first one.
-        While i < 2 And result(0) > 4
+        While i < 2 And result(0) > WS_UNLISTED
             Try
                 result = service.checkSpamOutlookMulti(username, md5, real, stat, cont, ids)
                 debug("strs.length = " & real.Length & ", results length = " & result.Length)
@@ -319,7 +319,7 @@ Partial Public Class Connect
                     debug("filtering message " & ids(j) & ", and status = " & result(j))
                     j = j + 1
                 End While
-                If result(0) = 5 Or result(0) = 6 Then
+                If result(0) = WS_NO_TIME Or result(0) = WS_INVALID_PASSWORD Then
                     ' it could be that this password has expired; while this
                     ' does not happen too often, we must now change the password
                     ' and try again.
