@@ -67,9 +67,9 @@ Partial Public Class Connect
                         red1.Item = tmp
                         ' The transport headers are read through Redemption's SafeMailItem.Fields
                         ' using this property tag.
-                        Dim PR_TRANSPORT_HEADERS As Object = &H7D001E
-                        Dim headers As String = CType(red1.Fields(PR_TRANSPORT_HEADERS), String)
-                        ' When PR_TRANSPORT_HEADERS is absent, the field comes back as Nothing.
+                        Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
+                        Dim headers As String = CType(red1.Fields(PR_TRANSPORT_MESSAGE_HEADERS), String)
+                        ' When PR_TRANSPORT_MESSAGE_HEADERS is absent, the field comes back as Nothing.
                         ' Such a message cannot be added to a batch because GetMessageID needs the
                         ' headers.
                         If headers Is Nothing Then
@@ -227,8 +227,8 @@ Partial Public Class Connect
                     Else
                         Dim red1 As SafeMailItem = New Redemption.SafeMailItem
                         red1.Item = tmp
-                        Dim PR_TRANSPORT_HEADERS As Object = &H7D001E
-                        Dim headers As String = CType(red1.Fields(PR_TRANSPORT_HEADERS), String)
+                        Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
+                        Dim headers As String = CType(red1.Fields(PR_TRANSPORT_MESSAGE_HEADERS), String)
                         If headers Is Nothing Then
                             ' no transport headers exist on the message, some are set to null when sent between users
                             ' on the same Exchange server.
@@ -517,8 +517,8 @@ Partial Public Class Connect
                 MessageBox("debug: not doing anything because message equals null")
             Else
                 red1.Item = item
-                Dim PR_TRANSPORT_HEADERS As Object = &H7D001E
-                Dim headers As String = CType(red1.Fields(PR_TRANSPORT_HEADERS), String)
+                Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
+                Dim headers As String = CType(red1.Fields(PR_TRANSPORT_MESSAGE_HEADERS), String)
                 If Not headers Is Nothing Then
                     Dim umsgid As String = GetMessageID(headers)
                     Dim tmp_msg As Outlook.MailItem = CType(red1.Item, Outlook.MailItem)

@@ -318,21 +318,21 @@ Partial Public Class Connect
         Dim msg As String
         Dim html As String
         Dim counter As Integer
-        Dim FIELD_PR_TRANSPORT_MESSAGE_HEADERS As Object = 8192030
+        Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
         If Not threadStop = True Then
             Try
 
-                Dim message_ As String = Red.Fields(FIELD_PR_TRANSPORT_MESSAGE_HEADERS)
+                Dim headers As String = Red.Fields(PR_TRANSPORT_MESSAGE_HEADERS)
                 ' When there are no transport headers, non-"EX" users get WS_GOOD. "EX" users fall
                 ' through and get WS_SERVER_ERROR.
-                If message_ Is Nothing Then
+                If headers Is Nothing Then
                     If userType.Equals("EX") Then
                     Else
                         Return WS_GOOD
                     End If
                 Else
 
-                    Dim mid As String = GetMessageID(message_)
+                    Dim mid As String = GetMessageID(headers)
 
                     ' A stored spam or good result is returned without a service call. Any other
                     ' stored status is checked again.
@@ -355,10 +355,9 @@ Partial Public Class Connect
 
 
                     If Not msg Is Nothing Then
-                        Dim ml As Integer = msg.Length
                         ' Body and HTML are each cut to their first 2000 characters before
                         ' sending.
-                        If ml > 2000 Then
+                        If msg.Length > 2000 Then
                             msg = msg.Substring(0, 2000)
                         End If
                     Else
@@ -366,8 +365,7 @@ Partial Public Class Connect
                     End If
 
                     If Not html Is Nothing Then
-                        Dim ml As Integer = html.Length
-                        If ml > 2000 Then
+                        If html.Length > 2000 Then
                             html = html.Substring(0, 2000)
                         End If
                     Else
@@ -375,7 +373,7 @@ Partial Public Class Connect
                     End If
 
                     ' Characters that XML cannot carry would break the SOAP request.
-                    FilterIllegalXML(message_)
+                    FilterIllegalXML(headers)
                     FilterIllegalXML(msg)
                     FilterIllegalXML(html)
                     Dim k As Integer = 0
@@ -392,14 +390,14 @@ Partial Public Class Connect
                     While k < 5 And status2 > WS_UNLISTED
 
                         Try
-                            status2 = service.checkSpamOutlook(username, md5, message_, msg, html, mid)
+                            status2 = service.checkSpamOutlook(username, md5, headers, msg, html, mid)
                             debug("filtering message " & mid & ", and status = " & status2)
                             ' For WS_NO_TIME or WS_INVALID_PASSWORD the hash is rebuilt from the password plus the
                             ' server's current time before the next try. The loop condition lets
                             ' that retry happen.
                             If status2 = WS_NO_TIME Or status2 = WS_INVALID_PASSWORD Then
-                                Dim kk As Long = service.getTime(username)
-                                md5 = password & kk
+                                Dim currentTime As Long = service.getTime(username)
+                                md5 = password & currentTime
                                 md5 = getHash(md5)
                             End If
                         Catch e As SoapException

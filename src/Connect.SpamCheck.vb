@@ -14,15 +14,14 @@ Partial Public Class Connect
         If threadStop Then
             Return WS_SERVER_ERROR
         End If
-        Dim arr As Integer
         Dim body, htmlbody As String
         Try
             ' PreCheck and MultiAction read the same field, and the message ID derived from it
             ' keys the stored verdicts, so all three must read it alike.
-            Dim x As Object = 8192030
-            Dim a As String
-            a = Red.Fields(x)
-            If a Is Nothing Then
+            Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
+            Dim headers As String
+            headers = Red.Fields(PR_TRANSPORT_MESSAGE_HEADERS)
+            If headers Is Nothing Then
                 ' For "EX" users a message without this field is not checked and falls through to
                 ' the final WS_SERVER_ERROR.
                 If userType.Equals("EX") Then
@@ -31,7 +30,7 @@ Partial Public Class Connect
                     Return WS_UNKNOWN_USER
                 End If
             Else
-                Dim msgID As String = GetMessageID(a)
+                Dim msgID As String = GetMessageID(headers)
                 Dim status As Integer = GetFilteredStatus(msgID)
                 ' Only a stored spam or good verdict skips the server; any other stored status is
                 ' checked again.
@@ -49,23 +48,21 @@ Partial Public Class Connect
                     MessageBox("Error 114 " + ex.ToString + vbNewLine + ex.StackTrace)
                 End Try
                 If Not body Is Nothing Then
-                    arr = body.Length
                     ' Both bodies are cut to their first 2000 characters before sending.
-                    If arr > 2000 Then
+                    If body.Length > 2000 Then
                         body = body.Substring(0, 2000)
                     End If
                 Else
                     body = ""
                 End If
                 If Not htmlbody Is Nothing Then
-                    arr = htmlbody.Length
-                    If arr > 2000 Then
+                    If htmlbody.Length > 2000 Then
                         htmlbody = htmlbody.Substring(0, 2000)
                     End If
                 Else
                     htmlbody = ""
                 End If
-                FilterIllegalXML(a)
+                FilterIllegalXML(headers)
                 FilterIllegalXML(body)
                 FilterIllegalXML(htmlbody)
                 Dim counter As Integer = 0
@@ -76,7 +73,7 @@ Partial Public Class Connect
                 ' WS_UNLISTED, and the starting value of 100 forces the first call.
                 While counter < 2 And result > WS_UNLISTED
                     Try
-                        result = service.checkSpamOutlook(username, md5, a, body, htmlbody, msgID)
+                        result = service.checkSpamOutlook(username, md5, headers, body, htmlbody, msgID)
                         debug("filtering message " & msgID & ", and status = " & result)
                         ' WS_NO_TIME and WS_INVALID_PASSWORD make a fresh hash of the password joined with the server's
                         ' time; for example, password "pw" at time 1234 gives getHash("pw1234").
@@ -173,17 +170,17 @@ Partial Public Class Connect
     ''' </summary>
     Public Function PreCheck(ByRef Red As Redemption.SafeMailItem) As Integer
         Try
-            Dim x As Object = 8192030
-            Dim a As String
-            a = Red.Fields(x)
-            If a Is Nothing Then
+            Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
+            Dim headers As String
+            headers = Red.Fields(PR_TRANSPORT_MESSAGE_HEADERS)
+            If headers Is Nothing Then
                 If userType.Equals("EX") Then
                     debug("not doing anything -- internal mail -- " + Red.Body)
                 Else
                     Return WS_UNKNOWN_USER
                 End If
             Else
-                Dim msgID As String = GetMessageID(a)
+                Dim msgID As String = GetMessageID(headers)
                 Dim status As Integer = GetFilteredStatus(msgID)
                 If status = WS_SPAM Or status = WS_GOOD Then
                     Return status
@@ -245,61 +242,58 @@ Partial Public Class Connect
     End Function
 
     Public Function MultiAction(ByRef Reds() As Redemption.SafeMailItem, ByVal md5 As String) As Integer()
-        Dim real(Reds.Length - 1) As String
-        Dim stat(Reds.Length - 1) As String
-        Dim cont(Reds.Length - 1) As String
+        Dim allHeaders(Reds.Length - 1) As String
+        Dim bodies(Reds.Length - 1) As String
+        Dim htmls(Reds.Length - 1) As String
         Dim ids(Reds.Length - 1) As String
-        Dim co As Integer = 0
 
         debug("multiaction checking: " & Reds.Length)
 
         Dim i As Integer = 0
-        Dim wshell As Object = 8192030
+        Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
         While i < Reds.Length
             Dim Red = Reds(i)
-            Dim a As String = Red.Fields(wshell)
+            Dim headers As String = Red.Fields(PR_TRANSPORT_MESSAGE_HEADERS)
             ' An "EX" user's internal mail has no headers; PreCheck still sends it, with none.
-            If a Is Nothing Then a = ""
-            Dim msgID As String = GetMessageID(a)
+            If headers Is Nothing Then headers = ""
+            Dim msgID As String = GetMessageID(headers)
             Dim body As String = ""
-            Dim html1 As String = ""
+            Dim html As String = ""
             Try
                 body = Red.Body
             Catch ex As Exception
                 MessageBox("Error 113 " + ex.ToString + vbNewLine + ex.StackTrace)
             End Try
             Try
-                html1 = Red.HTMLBody
+                html = Red.HTMLBody
             Catch ex As Exception
                 MessageBox("Error 114 " + ex.ToString + vbNewLine + ex.StackTrace)
             End Try
             If Not body Is Nothing Then
-                co = body.Length
-                If co > 2000 Then
+                If body.Length > 2000 Then
                     body = body.Substring(0, 2000)
                 End If
             Else
                 body = ""
             End If
-            If Not html1 Is Nothing Then
-                co = html1.Length
-                If co > 2000 Then
-                    html1 = html1.Substring(0, 2000)
+            If Not html Is Nothing Then
+                If html.Length > 2000 Then
+                    html = html.Substring(0, 2000)
                 End If
             Else
-                html1 = ""
+                html = ""
             End If
-            FilterIllegalXML(a)
+            FilterIllegalXML(headers)
             FilterIllegalXML(body)
-            FilterIllegalXML(html1)
-            real(i) = a
-            stat(i) = body
-            cont(i) = html1
+            FilterIllegalXML(html)
+            allHeaders(i) = headers
+            bodies(i) = body
+            htmls(i) = html
             ids(i) = msgID
             i = i + 1
         End While
         Dim lastEx As Exception = Nothing
-        Dim result(real.Length - 1) As Integer
+        Dim result(allHeaders.Length - 1) As Integer
         Dim j As Integer = 0
         While j < result.Length
             result(j) = 100
@@ -312,8 +306,8 @@ Partial Public Class Connect
         ' batch. At most two calls are made, and the 100 in every slot forces the first one.
         While i < 2 And result(0) > WS_UNLISTED
             Try
-                result = service.checkSpamOutlookMulti(username, md5, real, stat, cont, ids)
-                debug("strs.length = " & real.Length & ", results length = " & result.Length)
+                result = service.checkSpamOutlookMulti(username, md5, allHeaders, bodies, htmls, ids)
+                debug("strs.length = " & allHeaders.Length & ", results length = " & result.Length)
                 j = 0
                 While j < ids.Length
                     debug("filtering message " & ids(j) & ", and status = " & result(j))
