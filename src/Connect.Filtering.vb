@@ -101,9 +101,9 @@ Partial Public Class Connect
     ''' after the scan. With topLevel Nothing each message's own store is used.
     ''' </summary>
     Private Sub FilterItems(ByVal items As ArrayList, ByVal md5 As String, ByVal topLevel As Outlook.MAPIFolder, ByVal place As String)
-        Dim QCollection As New Collection
-        Dim DCollection As New Collection
-        Dim SCollection As New Collection
+        Dim questionableMail As New Collection
+        Dim spamMail As New Collection
+        Dim goodMail As New Collection
         Dim mails As New ArrayList
         For Each o As Object In items
             If isMessage(o) Then
@@ -117,9 +117,9 @@ Partial Public Class Connect
                 count = Math.Min(FILLSIZE, mails.Count - start)
                 Dim batch(count - 1) As Outlook.MailItem
                 mails.CopyTo(start, batch, 0, count)
-                ProcessMulti(batch, username, md5, QCollection, DCollection, SCollection)
+                ProcessMulti(batch, username, md5, questionableMail, spamMail, goodMail)
             Else
-                Process(mails(start), username, md5, QCollection, DCollection, SCollection)
+                Process(mails(start), username, md5, questionableMail, spamMail, goodMail)
             End If
             For i As Integer = 1 To count
                 pBar1.PerformStep()
@@ -129,11 +129,11 @@ Partial Public Class Connect
             start += count
         End While
 
-        For Each e As Outlook.MailItem In DCollection
-            MoveSQ(e, e.Parent, shash.Item(StoreOf(e, topLevel).EntryID), "spam, " & place)
+        For Each mail As Outlook.MailItem In spamMail
+            MoveSQ(mail, mail.Parent, shash.Item(StoreOf(mail, topLevel).EntryID), "spam, " & place)
         Next
-        For Each e As Outlook.MailItem In QCollection
-            MoveSQ(e, e.Parent, qhash.Item(StoreOf(e, topLevel).EntryID), "questionable, " & place)
+        For Each mail As Outlook.MailItem In questionableMail
+            MoveSQ(mail, mail.Parent, qhash.Item(StoreOf(mail, topLevel).EntryID), "questionable, " & place)
         Next
     End Sub
 

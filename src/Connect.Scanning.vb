@@ -20,10 +20,10 @@ Partial Public Class Connect
     Implements Extensibility.IDTExtensibility2
 
     Public Sub FilterSelected(ByVal md5 As String)
-        Dim e As Outlook.MailItem
-        Dim QCollection As New Collection
-        Dim DCollection As New Collection
-        Dim SCollection As New Collection
+        Dim mail As Outlook.MailItem
+        Dim questionableMail As New Collection
+        Dim spamMail As New Collection
+        Dim goodMail As New Collection
         Dim qfolder As Outlook.MAPIFolder
         Dim sfolder As Outlook.MAPIFolder
         Dim topLevel As Outlook.MAPIFolder
@@ -40,9 +40,9 @@ Partial Public Class Connect
                 debug("selected count = " & selected.Count)
                 If selected.Count > 0 Then
                     For itemNumber As Integer = 1 To selected.Count
-                        Dim myO As Object = selected.Item(itemNumber)
-                        If (isMessage(myO)) Then
-                            Dim myMail As Outlook.MailItem = CType(myO, Outlook.MailItem)
+                        Dim item As Object = selected.Item(itemNumber)
+                        If (isMessage(item)) Then
+                            Dim myMail As Outlook.MailItem = CType(item, Outlook.MailItem)
                             If Not myMail Is Nothing Then
                                 ' The spam and questionable folders come from the first message's
                                 ' store, looked up by its EntryID. Every selected message is moved
@@ -52,11 +52,10 @@ Partial Public Class Connect
                                     sfolder = CType(shash.Item(topLevel.EntryID), Outlook.MAPIFolder)
                                     qfolder = CType(qhash.Item(topLevel.EntryID), Outlook.MAPIFolder)
                                 End If
-                                Dim result As Boolean = Process(myMail, username, md5, QCollection, DCollection, SCollection)
+                                Process(myMail, username, md5, questionableMail, spamMail, goodMail)
                                 pBar1.PerformStep()
                                 currentMessage += 1
-                                Dim num As Integer = total
-                                progressLabel.Text = "Scanned " & currentMessage & " of " & num & " (Selected Messages) "
+                                progressLabel.Text = "Scanned " & currentMessage & " of " & total & " (Selected Messages) "
                             Else
                                 debug("it is nothing in filterselected")
                             End If
@@ -70,32 +69,30 @@ Partial Public Class Connect
             End If
         Catch e1 As System.Exception
             MessageBox("error 2200a: " & e1.ToString)
-            Dim test As Object = selected.Item(1)
-            Dim ty As Type = test.GetType()
-            MessageBox(ty.ToString())
+            MessageBox(selected.Item(1).GetType().ToString())
         End Try
 
         ' Moves start only after the whole selection has been scanned, so the selection is not
         ' changed while it is read by index.
         Try
 
-            For Each e In DCollection
+            For Each mail In spamMail
                 Try
-                    MoveSQ(e, CType(e.Parent, Outlook.MAPIFolder), sfolder, "spam, selected")
+                    MoveSQ(mail, CType(mail.Parent, Outlook.MAPIFolder), sfolder, "spam, selected")
                 Catch e1 As System.Exception
-                    debug("in selected: can't move " & e.Subject & vbCrLf & e1.ToString & vbCrLf & e1.StackTrace)
+                    debug("in selected: can't move " & mail.Subject & vbCrLf & e1.ToString & vbCrLf & e1.StackTrace)
                 End Try
             Next
 
-            For Each e In QCollection
+            For Each mail In questionableMail
                 Try
                     ' Mail already in the questionable folder stays where it is. The name test is
                     ' case-sensitive.
-                    If Not e.Parent.name.Equals("Aldalix Questionable") Then
-                        MoveSQ(e, CType(e.Parent, Outlook.MAPIFolder), qfolder, "questionable, selected")
+                    If Not mail.Parent.name.Equals("Aldalix Questionable") Then
+                        MoveSQ(mail, CType(mail.Parent, Outlook.MAPIFolder), qfolder, "questionable, selected")
                     End If
                 Catch e1 As System.Exception
-                    debug("can't move " & e.Subject & vbCrLf & e1.ToString & vbCrLf & e1.StackTrace)
+                    debug("can't move " & mail.Subject & vbCrLf & e1.ToString & vbCrLf & e1.StackTrace)
                 End Try
             Next
         Catch e1 As System.Exception
@@ -218,7 +215,7 @@ Partial Public Class Connect
                 If Not (current.Name.ToLower.Equals("drafts") Or current.Name.ToLower.Equals("archive folders") Or current.Name.ToLower.Equals("deleted items") _
                 Or current.Name.ToLower.Equals("aldalix spam") Or current.Name.ToLower.Equals("aldalix questionable")) Then
 
-                    Dim good As Boolean = True
+                    Dim readable As Boolean = True
                     Try
                         ' Every item in a folder counts, but only when the folder has at least one
                         ' unread item. The subfolders are counted either way.
@@ -226,31 +223,29 @@ Partial Public Class Connect
                             total += current.Items.Count
                         End If
                     Catch ex As System.Exception
-                        Dim emessage As String = ex.Message.ToLower
-                        good = False
+                        readable = False
                         debug("error RC01 on Folder: " & current.Name & ", exception = " & ex.ToString())
 
                     End Try
-                    If good Then
-                        Dim count As Integer = 0
-                        Dim folders2 As Outlook.Folders = Nothing
+                    If readable Then
+                        Dim subfolders As Outlook.Folders = Nothing
                         Try
-                            folders2 = current.Folders
+                            subfolders = current.Folders
                         Catch ex As System.Exception
                             debug("Error in recusiveCount, current folder name: " & current.Name.ToString & " -- " & ex.ToString)
                         End Try
                         ' The folder list is read a second time after a failure. Only this second
                         ' failure is shown to the user.
-                        If folders2 Is Nothing Then
+                        If subfolders Is Nothing Then
                             Try
-                                folders2 = current.Folders
+                                subfolders = current.Folders
                             Catch ex As System.Exception
                                 MessageBox(ex.ToString)
                             End Try
                         End If
 
-                        If Not folders2 Is Nothing Then
-                            total += recursiveCount(folders2)
+                        If Not subfolders Is Nothing Then
+                            total += recursiveCount(subfolders)
                         End If
                     End If
                 End If
@@ -291,13 +286,13 @@ Partial Public Class Connect
                 Try
                     Dim safeMail(mymail.Length - 1) As Redemption.SafeMailItem
                     For i As Integer = 0 To mymail.Length - 1
-                        Dim ii As Redemption.SafeMailItem = New Redemption.SafeMailItemClass
-                        Dim ss As Outlook.MailItem = mymail(i)
-                        If ss Is Nothing Then
+                        Dim safeItem As Redemption.SafeMailItem = New Redemption.SafeMailItemClass
+                        Dim mail As Outlook.MailItem = mymail(i)
+                        If mail Is Nothing Then
                             MessageBox("item passed into processmulti is null -- item# " & i)
                         End If
-                        ii.Item() = ss
-                        safeMail(i) = ii
+                        safeItem.Item() = mail
+                        safeMail(i) = safeItem
                     Next
 
                     Return ProcessMailMulti(safeMail, username, md5, mymail, moveq, moves, moveg)

@@ -237,17 +237,17 @@ debug("newmail")
         ' if there's a sync in progress, we can't run the filter anyway, so ignore.  if there's not, just go ahead
         ' and run.
         If syncInProgress = False Then
-Dim a As Integer = total
+Dim previousTotal As Integer = total
 Try
 total = CountMessages(Nothing)
 Catch e As Exception
 MessageBox("Error 102n " & e.ToString & vbCrLf & e.StackTrace)
 End Try
 ' Filtering runs only if the message count changed since the last count.
-If total <> a Then
+If total <> previousTotal Then
 RunFilter()
 Else
-debug("newmail, but not filtering -- " & total & " == " & a)
+debug("newmail, but not filtering -- " & total & " == " & previousTotal)
 End If
 
             newmails = 0
