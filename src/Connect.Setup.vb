@@ -149,18 +149,13 @@ Partial Public Class Connect
 				'can't find configuration file
 			Else
 				Using myStreamReader As New IO.StreamReader("gogo.ini")
-					Dim uLine As String = Nothing
-					Dim email As String = Nothing
-					Dim password As String = Nothing
 					Dim line As String
 
 					Do
 						line = myStreamReader.ReadLine()
 						If Not line Is Nothing Then
-							Dim delimStr As String = "="
-							Dim delimiter As Char() = delimStr.ToCharArray()
 							' A value keeps any "=" of its own, as in a URL's query string.
-							Dim parts() As String = line.Split(delimiter, 2)
+							Dim parts() As String = line.Split("=".ToCharArray(), 2)
 
 							If parts.Length >= 2 Then
 								Dim key As String = parts(0)
@@ -177,12 +172,8 @@ Partial Public Class Connect
 									utils = New Redemption.MAPIUtils
 								ElseIf key.ToLower.Equals("exclude") Then
 
-									Dim folderList As String = value
-									Dim delimStr2 As String = ","
-									Dim delimiter2 As Char() = delimStr2.ToCharArray()
-									Dim singleFolders() As String = folderList.Split(delimiter2)
+									Dim singleFolders() As String = value.Split(","c)
 
-									Dim count As Integer = 0
 									For Each singleFolder As String In singleFolders
 
 										' Names are lower-cased and trimmed. An empty entry, as in
@@ -191,10 +182,7 @@ Partial Public Class Connect
 										Me.excludedFolders.Add(folderName)
 									Next
 								ElseIf key.ToLower.Equals("include") Then
-									Dim folderList As String = value
-									Dim delimStr2 As String = ","
-									Dim delimiter2 As Char() = delimStr2.ToCharArray()
-									Dim singleFolders() As String = folderList.Split(delimiter2)
+									Dim singleFolders() As String = value.Split(","c)
 
 
 									' Each entry is a folder path with "#" between levels.
@@ -207,9 +195,7 @@ Partial Public Class Connect
 											folderString = folderString.Substring(1)
 										End If
 										debug("folder string to include: " + folderString)
-										Dim delimStr3 As String = "#"
-										Dim delimiter3 As Char() = delimStr3.ToCharArray()
-										Dim parts2() As String = folderString.Split(delimiter3)
+										Dim parts2() As String = folderString.Split("#"c)
 
 
 										Dim singleFolder2 As New ArrayList
@@ -268,9 +254,9 @@ Partial Public Class Connect
 		Else
 
 			Dim myStreamReader As New IO.StreamReader("userinfo.txt")
-			Dim uLine As String = Nothing
-			Dim email As String = Nothing
-			Dim password As String = Nothing
+			Dim usernameLine As String = Nothing
+			Dim emailLine As String = Nothing
+			Dim passwordLine As String = Nothing
 			Dim line As String
 
 			Do
@@ -280,11 +266,11 @@ Partial Public Class Connect
 				If line <> Nothing Then
 
 					If line.StartsWith("username") Then
-						uLine = line
+						usernameLine = line
 					ElseIf line.StartsWith("email") Then
-						email = line
+						emailLine = line
 					ElseIf line.StartsWith("password") Then
-						password = line
+						passwordLine = line
 					ElseIf line.StartsWith("multifilter") Then
 						multiFilter = True
 						debug("multifilter is ON")
@@ -301,12 +287,10 @@ Partial Public Class Connect
 
 			' All three lines must be present. If any is missing, username, eaddress and
 			' password keep whatever they held before this call.
-			If email <> Nothing And uLine <> Nothing And password <> Nothing Then
-				Dim delimStr As String = ":"
-				Dim delimiter As Char() = delimStr.ToCharArray()
-				Dim parts() As String = email.Split(delimiter)
-				Dim parts2() As String = uLine.Split(delimiter)
-				Dim parts3() As String = password.Split(delimiter)
+			If emailLine <> Nothing And usernameLine <> Nothing And passwordLine <> Nothing Then
+				Dim parts() As String = emailLine.Split(":"c)
+				Dim parts2() As String = usernameLine.Split(":"c)
+				Dim parts3() As String = passwordLine.Split(":"c)
 
 				' Only the text between the first and second ":" is kept, so "password:ab:cd"
 				' gives "ab".
@@ -341,22 +325,20 @@ Partial Public Class Connect
 		Dim myStreamReader As New IO.StreamReader("userinfo.txt")
 
 		Dim line As String
-		Dim tmp As String = Nothing
+		Dim debugLine As String = Nothing
 		Do
 			line = myStreamReader.ReadLine()
 			If line IsNot Nothing Then
 				If line.StartsWith("debug") Then
-					tmp = line
+					debugLine = line
 				End If
 			End If
 		Loop While line IsNot Nothing
 
 		myStreamReader.Close()
 
-		If tmp IsNot Nothing Then
-			Dim delimStr As String = ":"
-			Dim delimiter As Char() = delimStr.ToCharArray()
-			Dim parts() As String = tmp.Split(delimiter)
+		If debugLine IsNot Nothing Then
+			Dim parts() As String = debugLine.Split(":"c)
 			If parts.Length > 1 Then
 				If parts(1).Equals("gizmo") Then
 					Me.debugmode = True
@@ -490,7 +472,6 @@ Partial Public Class Connect
 
 
                Dim email As String = GetEmailAddress()
-               Dim tmpPassword As String
 
                If email Is Nothing Then
                    Exit Sub
@@ -499,14 +480,13 @@ Partial Public Class Connect
                password = ""
 
                Dim rng As System.Security.Cryptography.RandomNumberGenerator = System.Security.Cryptography.RandomNumberGenerator.Create()
-               Dim tmp() As Byte = New Byte(15) {}
-               rng.GetBytes(tmp)
+               Dim randomBytes() As Byte = New Byte(15) {}
+               rng.GetBytes(randomBytes)
                ' Hex drops leading zeros, so a byte 0x0A becomes "A" and 0xFF becomes "FF". The
                ' 16 bytes therefore give a string of 16 to 32 characters, which then goes through
                ' getHash before it is sent or stored.
-               For Each i As Byte In tmp
-                   tmpPassword = Hex(i)
-                   password = password + tmpPassword
+               For Each i As Byte In randomBytes
+                   password = password + Hex(i)
                Next
                password = getHash(password)
                Dim passLine As String = "password" + ":" + password
@@ -517,11 +497,8 @@ Partial Public Class Connect
                Dim usernameline As String
                If (Not (username = Nothing)) Then
 
-                   Dim created As Boolean = False
-
                    Dim statuscode As Integer
                    Dim count As Integer = 0
-                   Dim caught As Exception = Nothing
                    Dim counter As Integer = 1
                    Dim writeUserInfo As Boolean = True
                    If Not statuscode = WS_SERVER_SUCCESS Then
@@ -811,7 +788,7 @@ Partial Public Class Connect
 		Dim junk As Outlook.MAPIFolder = Nothing
 		If (topLevel IsNot Nothing) Then
 
-			Dim inbox2 As Outlook.MAPIFolder = Nothing
+			Dim otherJunk As Outlook.MAPIFolder = Nothing
 
 			' "Junk E-Mail" wins. Otherwise any name containing "unk" (case-sensitive, so
 			' "Junk" matches but "JUNK" does not) is used, and the last one wins. Only a
@@ -821,7 +798,7 @@ Partial Public Class Connect
 				If (folder.Name.Equals("Junk E-Mail")) Then
 					junk = folder
 				ElseIf (folder.Name.IndexOf("unk") <> -1) Then
-					inbox2 = folder
+					otherJunk = folder
 				ElseIf (folder.Name.ToString().Equals("Inbox")) Then
 					inbox = folder
 				Else
@@ -830,8 +807,8 @@ Partial Public Class Connect
 			Next
 
 			If (junk Is Nothing) Then
-				If (inbox2 IsNot Nothing) Then
-					junk = inbox2
+				If (otherJunk IsNot Nothing) Then
+					junk = otherJunk
 				End If
 			End If
 		End If
@@ -857,8 +834,8 @@ Partial Public Class Connect
 
 		Dim j As Integer = 0
 		Dim inbox As Outlook.MAPIFolder = Nothing
-		Dim del As Outlook.MAPIFolder = Nothing
-		Dim temp As Outlook.MAPIFolder = Nothing
+		Dim otherDeleted As Outlook.MAPIFolder = Nothing
+		Dim deleted As Outlook.MAPIFolder = Nothing
 		If (topLevel IsNot Nothing) Then
 
 
@@ -867,11 +844,11 @@ Partial Public Class Connect
 			For j = 1 To topLevel.Folders.Count
 				Dim folder As Outlook.MAPIFolder = topLevel.Folders.Item(j)
 				If (folder.Name.Equals("Deleted Items")) Then
-					temp = folder
+					deleted = folder
 				ElseIf (folder.Name.IndexOf("trash") <> -1) Then
-					del = folder
+					otherDeleted = folder
 				ElseIf (folder.Name.IndexOf("deleted") <> -1) Then
-					del = folder
+					otherDeleted = folder
 				ElseIf (folder.Name.ToString().Equals("Inbox")) Then
 					inbox = folder
 				Else
@@ -879,20 +856,20 @@ Partial Public Class Connect
 				End If
 			Next
 
-			If (temp Is Nothing) Then
-				If (del IsNot Nothing) Then
-					temp = del
+			If (deleted Is Nothing) Then
+				If (otherDeleted IsNot Nothing) Then
+					deleted = otherDeleted
 				End If
 			End If
 		End If
 
-		If (temp IsNot Nothing) Then
+		If (deleted IsNot Nothing) Then
 			If (inbox Is Nothing) Then
 				debug("found a deleted items folder, but couldnt find an inbox to go with it for toplevel " + topLevel.Name.ToString())
 			Else
 				debug("found junk folder in toplevel: " + topLevel.Name.ToString())
 				' The key is the deleted-items folder's EntryID and the value is its inbox.
-				dihash.Add(temp.EntryID, inbox)
+				dihash.Add(deleted.EntryID, inbox)
 			End If
 		Else
 			debug("found no delted items folder for toplevel " + topLevel.Name.ToString())
