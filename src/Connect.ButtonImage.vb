@@ -28,8 +28,7 @@ Partial Public Class Connect
         Dim dao As New System.Windows.Forms.DataObject()
         Dim anicon As Icon = GetIcon("Aldalix.favicon.ico")
         If Not (anicon Is Nothing) Then
-            Dim obj As Image = anicon.ToBitmap
-            dao.SetData(DataFormats.Bitmap, obj)
+            dao.SetData(DataFormats.Bitmap, anicon.ToBitmap)
             ' Clipboard calls need an STA thread. Without the copy flag, this data is not kept on
             ' the clipboard after this process exits.
             Clipboard.SetDataObject(dao)
@@ -49,10 +48,10 @@ Partial Public Class Connect
         Dim output As Boolean
         Dim dao As New System.Windows.Forms.DataObject()
         debug("getting bitmap for star")
-        Dim asdf As Bitmap = GetBitmap("Aldalix.star.bmp")
-        If Not (asdf Is Nothing) Then
+        Dim bitmap As Bitmap = GetBitmap("Aldalix.star.bmp")
+        If Not (bitmap Is Nothing) Then
             debug("got bitmap")
-            dao.SetData(DataFormats.Bitmap, asdf)
+            dao.SetData(DataFormats.Bitmap, bitmap)
             debug("put the bitmap into a data object")
             Clipboard.SetDataObject(dao)
             debug("copied data object to the clipboard")
@@ -83,13 +82,13 @@ Partial Public Class Connect
                     Dim sr As StreamReader = New StreamReader(stm)
                     ' A bitmap read from a stream needs that stream while it lives, so a copy
                     ' is kept and the stream closed.
-                    Dim asdf As New System.Drawing.Bitmap(New System.Drawing.Bitmap(sr.BaseStream))
+                    Dim bitmap As New System.Drawing.Bitmap(New System.Drawing.Bitmap(sr.BaseStream))
                     sr.Close()
-                    Return asdf
+                    Return bitmap
                 End If
             End If
         Catch e As System.Exception
-            MessageBox(e.ToString & "" & vbCrLf & vbCrLf & e.StackTrace)
+            MessageBox(e.ToString & vbCrLf & vbCrLf & e.StackTrace)
         End Try
     End Function
 
@@ -103,13 +102,13 @@ Partial Public Class Connect
                 Dim stm As Stream = assy.GetManifestResourceStream(strIdentifier)
                 If Not (stm Is Nothing) Then
                     Dim sr As StreamReader = New StreamReader(stm)
-                    Dim asdf As New System.Drawing.Icon(sr.BaseStream)
+                    Dim icon As New System.Drawing.Icon(sr.BaseStream)
                     sr.Close()
-                    Return asdf
+                    Return icon
                 End If
             End If
         Catch e As System.Exception
-            MessageBox(e.ToString & "" & vbCrLf & vbCrLf & e.StackTrace)
+            MessageBox(e.ToString & vbCrLf & vbCrLf & e.StackTrace)
         End Try
     End Function
 

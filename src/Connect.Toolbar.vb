@@ -22,8 +22,7 @@ Partial Public Class Connect
             Dim cmdBarObj As Microsoft.Office.Core.CommandBars
             Dim cbr As Microsoft.Office.Core.CommandBar
             Dim i As Integer
-            Dim rv As Object
-            Dim justToRemove As Microsoft.Office.Core.CommandBar
+            Dim bar As Microsoft.Office.Core.CommandBar
             cmdBarObj = Nothing
             explorer = OutlookNoEvents.ActiveExplorer
             If (explorer Is Nothing) Then
@@ -31,23 +30,22 @@ Partial Public Class Connect
             End If
 
             If (cmdBarObj Is Nothing) Then
-                rv = OutlookNoEvents.ActiveExplorer.CommandBars
-                cmdBarObj = rv
+                cmdBarObj = OutlookNoEvents.ActiveExplorer.CommandBars
             End If
 
             If (Not cmdBarObj Is Nothing) Then
                 ' The loop does not stop at a match, so if names repeat, the last one wins.
                 For i = 1 To cmdBarObj.Count
-                    justToRemove = cmdBarObj.Item(i)
-                    If (justToRemove.Name.Equals("Standard")) Then
-                        cbr = justToRemove
+                    bar = cmdBarObj.Item(i)
+                    If (bar.Name.Equals("Standard")) Then
+                        cbr = bar
                     End If
                 Next
                 If (cbr Is Nothing) Then
                     For i = 1 To cmdBarObj.Count
-                        justToRemove = cmdBarObj.Item(i)
-                        If (justToRemove.Name.Equals("Database")) Then
-                            cbr = justToRemove
+                        bar = cmdBarObj.Item(i)
+                        If (bar.Name.Equals("Database")) Then
+                            cbr = bar
                         End If
                     Next
                 End If
@@ -63,7 +61,7 @@ Partial Public Class Connect
     Private Sub AddButtons(ByRef oStandardBar As Microsoft.Office.Core.CommandBar)
 
         Dim i As Integer
-        Dim deleteasbt As Microsoft.Office.Core.CommandBarButton
+        Dim deleteButton As Microsoft.Office.Core.CommandBarButton
         If (Not oStandardBar Is Nothing) Then
             ' First pass only finds controls left from an earlier session by matching
             ' captions. Deleting after the loop keeps the indexes stable while scanning, and
@@ -71,14 +69,13 @@ Partial Public Class Connect
             For i = 1 To (oStandardBar.Controls.Count)
                 Dim oControl As Microsoft.Office.Core.CommandBarControl
                 oControl = oStandardBar.Controls.Item(i)
-                oControl = oStandardBar.Controls.Item(i)
                 ' Matching is by caption, so the caption fields must hold their values before
                 ' this runs. A control whose caption equals delete is also removed, though it
                 ' is not recreated under that caption.
                 If (oControl.Caption.Equals(filter)) Then
                     Me.MyButton = oControl
                 ElseIf (oControl.Caption.Equals(delete)) Then
-                    deleteasbt = oControl
+                    deleteButton = oControl
                 ElseIf (oControl.Caption.Equals(deleteas)) Then
                     Me.SpamButton = oControl
                 ElseIf (oControl.Caption.Equals(good)) Then
@@ -94,8 +91,8 @@ Partial Public Class Connect
             If (Not Me.SpamButton Is Nothing) Then
                 Me.SpamButton.Delete()
             End If
-            If (Not deleteasbt Is Nothing) Then
-                deleteasbt.Delete()
+            If (Not deleteButton Is Nothing) Then
+                deleteButton.Delete()
             End If
             If (Not Me.GoodButton Is Nothing) Then
                 Me.GoodButton.Delete()
@@ -205,7 +202,6 @@ Partial Public Class Connect
                 ' From the last control down, so a deletion does not shift the ones still to come.
                 For i = (oStandardBar.Controls.Count) To 1 Step -1
                     Dim oControl As Microsoft.Office.Core.CommandBarControl
-                    oControl = oStandardBar.Controls.Item(i)
                     oControl = oStandardBar.Controls.Item(i)
                     If (oControl.Caption.Equals(filter)) Then
                         oControl.Delete()
