@@ -26,21 +26,21 @@ Partial Public Class Connect
                 Me.debug("about to get decision")
                 'message will be the md5
                 If Not username = vbNullString Then
-                    Dim ar As Object() = Nothing
+                    Dim reply As Object() = Nothing
                     Dim responce As String = ""
                     Try
-                        ' An exception here leaves ar as Nothing, and that is treated below as
+                        ' An exception here leaves reply as Nothing, and that is treated below as
                         ' WS_SERVER_ERROR.
-                        ar = service.getDecision(username, pass, uidl)
+                        reply = service.getDecision(username, pass, uidl)
                     Catch e As Exception
 
                     End Try
                     Dim status As Integer = 0
-                    If ar Is Nothing Then
+                    If reply Is Nothing Then
                         status = WS_SERVER_ERROR
                     Else
-                        status = ar(0)
-                        responce = ar(1)
+                        status = reply(0)
+                        responce = reply(1)
                     End If
                     Dim cont As Boolean = True
                     Dim index As Integer = 0
@@ -88,9 +88,9 @@ Partial Public Class Connect
                             pass = getHash(pass)
                         End If
                         Try
-                            ar = service.getDecision(username, pass, uidl)
-                            status = ar(0)
-                            responce = ar(1)
+                            reply = service.getDecision(username, pass, uidl)
+                            status = reply(0)
+                            responce = reply(1)
                         Catch e As Exception
                             status = -1
                             e2 = e
@@ -103,7 +103,7 @@ Partial Public Class Connect
                         ' On success the explanation text is element 1 of the reply. When
                         ' halted, when there is no username, or after an exception, "" is
                         ' returned instead.
-                        Return ar(1)
+                        Return reply(1)
                     End If
                 End If
             Else
@@ -318,7 +318,7 @@ Partial Public Class Connect
                             ' WS_UNKNOWN_MESSAGE means the server does not know the message.
                             ' SpamCheck submits it before feedback is resent.
                             If status = WS_UNKNOWN_MESSAGE Then
-                                Dim statr As Integer = SpamCheck(red, md5)
+                                SpamCheck(red, md5)
                             End If
                         Catch e As Exception
                             status = -1
@@ -373,10 +373,8 @@ Partial Public Class Connect
 
                     Dim ch As Char
                     Dim messageID2 As String = ""
-                    Dim loc As Integer
                     For Each ch In messageID
-                        loc = Array.IndexOf(illegals, ch)
-                        If loc = -1 Then
+                        If Array.IndexOf(illegals, ch) = -1 Then
                             messageID2 += ch
                         End If
                     Next
@@ -388,9 +386,7 @@ Partial Public Class Connect
             ' returns inside the loop.
             If messageID = vbNullString Then
                 Me.debug("couldnt find message-id tag, using hash")
-                Dim x As String = str
-                x = getHash(x)
-                messageID = x
+                messageID = getHash(str)
                 Return messageID
             End If
         Catch ex As Exception

@@ -42,29 +42,29 @@ Partial Public Class Connect
                 Dim filled As Object = 0
 
                 Dim i As Integer
-                Dim tmp As Outlook.MailItem
+                Dim mail As Outlook.MailItem
                 For i = 1 To selItemCount
                     Dim err As Integer = 0
 
                     Try
-                        Dim l As Object = selItems.Item(i)
-                        ' Non-mail items leave tmp as Nothing and are reported one by one. They
+                        Dim item As Object = selItems.Item(i)
+                        ' Non-mail items leave mail as Nothing and are reported one by one. They
                         ' never enter a batch.
-                        If Not isMessage(l) Then
-                            tmp = Nothing
+                        If Not isMessage(item) Then
+                            mail = Nothing
                         Else
-                            tmp = CType(l, Outlook.MailItem)
+                            mail = CType(item, Outlook.MailItem)
                         End If
                     Catch ex As Exception
                         MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
-                        tmp = Nothing
+                        mail = Nothing
                     End Try
 
-                    If tmp Is Nothing Then
+                    If mail Is Nothing Then
                         MessageBox("Not giving feedback on message " & i & " because it's not a normal message")
                     Else
                         Dim red1 As SafeMailItem = New Redemption.SafeMailItem
-                        red1.Item = tmp
+                        red1.Item = mail
                         ' The transport headers are read through Redemption's SafeMailItem.Fields
                         ' using this property tag.
                         Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
@@ -76,18 +76,18 @@ Partial Public Class Connect
                             ' no transport headers exist on the message, some are set to null when sent between users
                             ' on the same Exchange server.
                             If userType.Equals("EX") Then
-                                Dim Exfolder As Outlook.MAPIFolder = CType(tmp.Parent, Outlook.MAPIFolder)
+                                Dim Exfolder As Outlook.MAPIFolder = CType(mail.Parent, Outlook.MAPIFolder)
                                 If STATUS = WS_GOOD Then
                                     ' Clearing red1 keeps this message out of any batch.
                                     ' Headerless Exchange mail is moved or deleted here, but no
                                     ' feedback is sent for it.
                                     red1 = Nothing
-                                    MoveGood(tmp, Exfolder)
+                                    MoveGood(mail, Exfolder)
                                 ElseIf STATUS = WS_SPAM Then
                                     ' A spam message already in Deleted Items is left in place
                                     ' rather than deleted again.
                                     If Not (Exfolder.Name.Equals("Deleted Items")) Then
-                                        tmp.Delete()
+                                        mail.Delete()
                                     End If
                                 End If
                                 handled.Add(i)
@@ -152,9 +152,9 @@ Partial Public Class Connect
                 ' check whether the message had headers or was sent in a batch, so the same move or
                 ' delete applies to every other mail item in the selection.
                 For i = 1 To selItemCount
-                    Dim l2 As Object = selItems.Item(i)
-                    If isMessage(l2) And Not handled.Contains(i) Then
-                        Dim tmp_msg2 As Outlook.MailItem = l2
+                    Dim item As Object = selItems.Item(i)
+                    If isMessage(item) And Not handled.Contains(i) Then
+                        Dim tmp_msg2 As Outlook.MailItem = item
                         Dim folder As Outlook.MAPIFolder = tmp_msg2.Parent
                         If STATUS = WS_GOOD Then
                             MoveGood(tmp_msg2, folder)
@@ -170,8 +170,8 @@ Partial Public Class Connect
         Catch ex As Exception
             ' Out-of-memory failures are recognised by searching the exception text. The user then
             ' gets an actionable message instead of a stack trace.
-            Dim l As String = ex.ToString.ToLower
-            Dim found As Integer = l.IndexOf("out of memory")
+            Dim text As String = ex.ToString.ToLower
+            Dim found As Integer = text.IndexOf("out of memory")
             If found = -1 Then
                 MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
             Else
@@ -206,40 +206,40 @@ Partial Public Class Connect
                 Dim filled As Object = 0
 
                 Dim i As Integer
-                Dim tmp As Outlook.MailItem
+                Dim mail As Outlook.MailItem
                 For i = 1 To selItemCount
                     Dim err As Integer = 0
 
                     Try
-                        Dim l As Object = selItems.Item(i)
-                        If Not isMessage(l) Then
-                            tmp = Nothing
+                        Dim item As Object = selItems.Item(i)
+                        If Not isMessage(item) Then
+                            mail = Nothing
                         Else
-                            tmp = CType(l, Outlook.MailItem)
+                            mail = CType(item, Outlook.MailItem)
                         End If
                     Catch ex As Exception
                         MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
-                        tmp = Nothing
+                        mail = Nothing
                     End Try
 
-                    If tmp Is Nothing Then
+                    If mail Is Nothing Then
                         MessageBox("Not giving feedback on message " & i & " because it's not a normal message")
                     Else
                         Dim red1 As SafeMailItem = New Redemption.SafeMailItem
-                        red1.Item = tmp
+                        red1.Item = mail
                         Dim PR_TRANSPORT_MESSAGE_HEADERS As Object = &H7D001E
                         Dim headers As String = CType(red1.Fields(PR_TRANSPORT_MESSAGE_HEADERS), String)
                         If headers Is Nothing Then
                             ' no transport headers exist on the message, some are set to null when sent between users
                             ' on the same Exchange server.
                             If userType.Equals("EX") Then
-                                Dim Exfolder As Outlook.MAPIFolder = CType(tmp.Parent, Outlook.MAPIFolder)
+                                Dim Exfolder As Outlook.MAPIFolder = CType(mail.Parent, Outlook.MAPIFolder)
                                 If STATUS = WS_GOOD Then
                                     red1 = Nothing
-                                    MoveGood(tmp, Exfolder)
+                                    MoveGood(mail, Exfolder)
                                 ElseIf STATUS = WS_SPAM Then
                                     If Not (Exfolder.Name.Equals("Deleted Items")) Then
-                                        tmp.Delete()
+                                        mail.Delete()
                                     End If
                                 End If
                             Else
@@ -324,8 +324,8 @@ Partial Public Class Connect
                 Next
             End If
         Catch ex As Exception
-            Dim l As String = ex.ToString.ToLower
-            Dim found As Integer = l.IndexOf("out of memory")
+            Dim text As String = ex.ToString.ToLower
+            Dim found As Integer = text.IndexOf("out of memory")
             If found = -1 Then
                 MessageBox(ex.ToString & vbCrLf & ex.StackTrace)
             Else
