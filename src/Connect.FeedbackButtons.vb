@@ -521,8 +521,7 @@ Partial Public Class Connect
                 Dim headers As String = CType(red1.Fields(PR_TRANSPORT_MESSAGE_HEADERS), String)
                 If Not headers Is Nothing Then
                     Dim umsgid As String = GetMessageID(headers)
-                    Dim tmp_msg As Outlook.MailItem = CType(red1.Item, Outlook.MailItem)
-                    debug("asking why for message: " & tmp_msg.Subject & ", UIDL: " & umsgid)
+                    debug("asking why for message: " & item.Subject & ", UIDL: " & umsgid)
                     AskWhy(red1, umsgid, curError)
                 Else
                     ' On an Exchange profile, missing headers are taken to mean internal mail,

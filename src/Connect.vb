@@ -128,12 +128,12 @@ Private topLevelCount As Object = 0
             preDebug = preDebug & vbCrLf & str
         Else
             If debugmode And Not debugWriter Is Nothing Then
-                Dim st2 As Long = Environment.TickCount
+                Dim tick As Long = Environment.TickCount
                 ' This is the number of milliseconds since the previous written line. For the
-                ' first line it counts from when this object was constructed, because st is
+                ' first line it counts from when this object was constructed, because lastTick is
                 ' set then.
-                Dim ts As Long = st2 - st
-                st = st2
+                Dim ts As Long = tick - lastTick
+                lastTick = tick
                 Dim dt As Date = Date.Now
                 debugWriter.WriteLine(dt.ToString & "(" & ts & "): " & str)
                 debugWriter.Flush()
@@ -142,7 +142,7 @@ Private topLevelCount As Object = 0
     End Sub
     Private excludedFolders As New ArrayList
     Private includedFolders As New ArrayList
-Private st As Long = Environment.TickCount
+Private lastTick As Long = Environment.TickCount
 
 ''' <summary>
 ''' Returns 32 lowercase hex characters. ASCII encoding turns every non-ASCII character into '?', so
@@ -204,9 +204,8 @@ End Sub
         tmrTimer.Stop()
         Dim myThread As Threading.Thread
         Dim messages As ArrayList
-        Dim serviceid As String
+        Dim md5 As String
 debug("tick handler")
-        Dim x As Integer = 0
         If (FreshMail.Count > 0) Then
             ' The queue is copied and then cleared, so mail arriving during filtering goes
             ' into the next batch rather than being lost or filtered twice.
@@ -221,8 +220,8 @@ debug("tick handler")
             myThread = New Threading.Thread(AddressOf progress)
             progressThread = myThread
             myThread.Start()
-            serviceid = RegisterWithService()
-            FilterArray(serviceid, messages)
+            md5 = RegisterWithService()
+            FilterArray(md5, messages)
             EndProgress()
 form1.Hide()
             WriteMessageData()
